@@ -24,7 +24,7 @@ Partial Public Class Form1
 
             JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PUżyję kontrahenta: !NIEOKREŚLONY!", False, "", False, False)
 
-            Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Text_, "Użyję kontrahenta: !NIEOKREŚLONY!", JK_TreeView._TN_Poziom._Nieokreślony, -1, JK_Funkcje_Graficzne._TN_Image._Alert_NieOK_, False, JK_Funkcje_Graficzne._Tlo._Brak, JK_TreeView._TN_Poziom._Brak)
+            Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Użyję kontrahenta: !NIEOKREŚLONY!", JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
 
             nKontrahent = Uzyj_KNT_Nieokreslony_New(nKontrahent, pPodmiot)
 
@@ -100,10 +100,10 @@ Partial Public Class Form1
                                     ' only from the code prefix, and stays empty when there is no
                                     ' code.
                                     If nKontrahent.NumerNIP.SprawdzNIP("", pNazwa) = 0 Then 'NIP jest inny niż PL
-                                        pNazwa = ""
                                         JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłędny NIP: " + pNazwa + " !|Akronimem kontrahenta będzie: " & Now.Ticks, False, "", False, False)
 
-                                        Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Text_, "Błędny NIP: " + pNazwa + " !|Akronimem kontrahenta będzie: " & Now.Ticks, JK_TreeView._TN_Poziom._Nieokreślony, -1, JK_Funkcje_Graficzne._TN_Image._Alert_NieOK_, False, JK_Funkcje_Graficzne._Tlo._Brak, JK_TreeView._TN_Poziom._Brak)
+                                        Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błędny NIP: " + pNazwa + " !|Akronimem kontrahenta będzie: " & Now.Ticks, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
+                                        pNazwa = ""
                                     End If
 
                                 Catch ex As Exception
@@ -200,7 +200,7 @@ Partial Public Class Form1
 
                 Catch ex As Exception
                     JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłąd dodawania konta księgowego dla kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa, False, "", False, False)
-                    Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Text_, "PBłąd dodawania konta księgowego dla kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa, JK_TreeView._TN_Poziom._Nieokreślony, -1, JK_Funkcje_Graficzne._TN_Image._Alert_NieOK_, False, JK_Funkcje_Graficzne._Tlo._Brak, JK_TreeView._TN_Poziom._Brak)
+                    Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "PBłąd dodawania konta księgowego dla kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
                 End Try
 
 
@@ -208,7 +208,7 @@ Partial Public Class Form1
                 Call JK_Bibliotekax_4.JK_Redukuj_Pamiec()
 
                 JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PDodano kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pPodmiot.Nip_Pelny, False, "", False, False)
-                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Text_, "Dodano kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa, JK_TreeView._TN_Poziom._Nieokreślony, -1, JK_Funkcje_Graficzne._TN_Image._Add, False, JK_Funkcje_Graficzne._Tlo._Brak, JK_TreeView._TN_Poziom._Brak)
+                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Dodano kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Ok, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
                 ' The record is fetched again by ID after Save, so the caller gets the stored
                 ' counterparty from this session.
                 nKontrahent = sesja_KNT.CreateObject("CDN.Kontrahenci").Item("Knt_KntID =" & nKontrahent.ID & " ")
@@ -216,7 +216,7 @@ Partial Public Class Form1
             Catch ex As Exception
 
                 JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa + "|Użyję kontrahenta: !NIEOKREŚLONY!", False, "", False, False)
-                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Text_, "Błąd dodawania kontrahenta (new): " + pPodmiot.Nazwa + " , NIP: " + pNazwa + "|Użyję kontrahenta: !NIEOKREŚLONY!", JK_TreeView._TN_Poziom._Nieokreślony, -1, JK_Funkcje_Graficzne._TN_Image._Alert_NieOK_, False, JK_Funkcje_Graficzne._Tlo._Brak, JK_TreeView._TN_Poziom._Brak)
+                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błąd dodawania kontrahenta (new): " + pPodmiot.Nazwa + " , NIP: " + pNazwa + "|Użyję kontrahenta: !NIEOKREŚLONY!", JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
                 ' Any failure in the block above, including the save, ends here. The unidentified
                 ' counterparty is returned instead of an exception.
                 nKontrahent = Uzyj_KNT_Nieokreslony_New(nKontrahent, pPodmiot)

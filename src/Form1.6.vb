@@ -577,8 +577,8 @@ Partial Public Class Form1
 
                     Call JK_Bibliotekax_4.module_jk_progres.JK_Progres_Ukryj(JK_Progres)
 
-                    Call JK_Bibliotekax_4.Module_Komunikat.JK_Komunikat(JK_Bibliotekax_4.JK_Funkcje_Graficzne._Tlo.Kontrolna, JK_Bibliotekax_4.JK_Funkcje_Graficzne._Ikona.Informacja, "", "Błąd rozpoznania wersji pliku||" & ex.Message, "", _
-                        JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona.OK, "", JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona.Nie_używany, True, -1, System.Windows.Forms.DialogResult.OK, -1, "", JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona.Nie_używany, Nothing)
+                    Call JK_Bibliotekax_4.Module_Komunikat.JK_Komunikat(JK_Bibliotekax_4.JK_Funkcje_Graficzne._Tlo._komunikat_czerwone, JK_Bibliotekax_4.JK_Funkcje_Graficzne._Ikona._error, "", "Błąd rozpoznania wersji pliku||" & ex.Message, "", _
+                        JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona._Button_OK, "", JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona._Button_Brak, True, -1, System.Windows.Forms.DialogResult.OK, -1, "", JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona._Button_Brak, Nothing)
 
                     Me.Button_Wczytaj.Text = "Otwórz plik JPK FA XML"
 
@@ -588,8 +588,8 @@ Partial Public Class Form1
 
                 Call JK_Bibliotekax_4.module_jk_progres.JK_Progres_Ukryj(JK_Progres)
 
-                Call JK_Bibliotekax_4.Module_Komunikat.JK_Komunikat(JK_Bibliotekax_4.JK_Funkcje_Graficzne._Tlo.Kontrolna, JK_Bibliotekax_4.JK_Funkcje_Graficzne._Ikona.Informacja, "", "Błąd odczytu pliku XML||" & ex.Message, "", _
-                    JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona.OK, "", JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona.Nie_używany, True, -1, System.Windows.Forms.DialogResult.OK, -1, "", JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona.Nie_używany, Nothing)
+                Call JK_Bibliotekax_4.Module_Komunikat.JK_Komunikat(JK_Bibliotekax_4.JK_Funkcje_Graficzne._Tlo._komunikat_czerwone, JK_Bibliotekax_4.JK_Funkcje_Graficzne._Ikona._error, "", "Błąd odczytu pliku XML||" & ex.Message, "", _
+                    JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona._Button_OK, "", JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona._Button_Brak, True, -1, System.Windows.Forms.DialogResult.OK, -1, "", JK_Bibliotekax_4.JK_Funkcje_Graficzne._Button_Ikona._Button_Brak, Nothing)
 
                 Me.Button_Wczytaj.Text = "Otwórz plik JPK FA XML"
 

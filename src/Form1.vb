@@ -176,21 +176,21 @@ Partial Public Class Form1
 
         TSL_Status.Text = "Wczytywanie danych..."
         ' Lets the status text paint before the slower grid setup that follows.
-        Application.DoEvents()
+        My.Application.DoEvents()
 
         ' Each grid stays hidden until its JKDGV_Class wrapper has been built, and only then is
         ' made visible.
         JKDGV_Nag = New JKDGV_Class(DGV_Nag, Lista_Kolumn_Nag, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, True, Nothing, Nothing, Nothing, Nothing, Nothing, JKDGV_Class.DataSource_Type_Enum.Dokumenty_VAT, Nothing, Nothing, Nothing, Nothing, False, -1, Nothing, _DokumentyVAT.Dokumenty_VAT) : JKDGV_Nag.Ukryj_Menu_Tylko_Odczyt_Danych() : JKDGV_Nag.WierszSumowania_Ukryj()
         DGV_Nag.Visible = True
 
-        Application.DoEvents()
+        My.Application.DoEvents()
 
         JKDGV_Poz = New JKDGV_Class(DGV_Poz, New JKDGV_Class.Kolumny_Class, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, True, Nothing, Nothing, Nothing, Nothing, Nothing, JKDGV_Class.DataSource_Type_Enum.Dokumenty_VAT_Pozycje, Nothing, Nothing, Nothing, Nothing, False, -1, Nothing, _DokumentyVAT_Pozycje) : JKDGV_Poz.Ukryj_Menu_Tylko_Odczyt_Danych() : JKDGV_Poz.WierszSumowania_Ukryj()
         DGV_Poz.Visible = True
 
 
         TSL_Status.Text = ""
-        Application.DoEvents()
+        My.Application.DoEvents()
 
         ' The form is enabled only after both grid wrappers exist.
         Me.Enabled = True

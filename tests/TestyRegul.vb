@@ -1,0 +1,129 @@
+Imports System.IO
+Imports System.Text.RegularExpressions
+Imports JK_Bibliotekax_4
+Imports NUnit.Framework
+
+''' <summary>The rules and error paths the jobs rest on.</summary>
+<TestFixture, Apartment(Threading.ApartmentState.STA)>
+Public Class TestyRegul
+
+    Private F As JK_ImportVAT_JPK.Form1
+
+    <SetUp>
+    Public Sub Przygotuj()
+        Odnow_Baze()
+        Ustaw("Czy używać nowego formatu importu", "Tak")
+    End Sub
+
+    <TearDown>
+    Public Sub Zamknij()
+        If F IsNot Nothing Then F.Close()
+        F = Nothing
+    End Sub
+
+    ' A copy of the test JPK_FA changed by pZmiana, in the temporary folder.
+    Private Function Zmieniony_JPK_FA(ByVal pZmiana As Func(Of String, String)) As String
+        Dim plik As String = Path.Combine(Path.GetTempPath, "JPK_FA_" & TestContext.CurrentContext.Test.MethodName & ".xml")
+        File.WriteAllText(plik, pZmiana(File.ReadAllText(Dane("JPK_FA.xml"))))
+        Return plik
+    End Function
+
+    <Test>
+    Public Sub NIP_dzieli_sie_na_kraj_UE_i_numer()
+        Dim podmiot As JK_Struktury.Podmiot = Nothing
+        podmiot.NIP_rozbij_na_NIP_i_kraj("DE 123-456-789")
+        Assert.That({podmiot.Nip_Kraj, podmiot.Nip, podmiot.Nip_Pelny}, [Is].EqualTo({"DE", "123456789", "DE123456789"}))
+
+        podmiot = Nothing
+        podmiot.NIP_rozbij_na_NIP_i_kraj("526-104-08-28")
+        Assert.That({podmiot.Nip_Kraj, podmiot.Nip, podmiot.Nip_Pelny}, [Is].EqualTo({"", "5261040828", "5261040828"}))
+    End Sub
+
+    <Test>
+    Public Sub Bledny_NIP_jest_zglaszany_i_daje_kontrahenta_nieokreslonego()
+        Dim plik As String = Zmieniony_JPK_FA(Function(t) t.Replace("5270000001", "5270000002"))
+        F = Otworz_Form1()
+        Klik(F, "Button_Wczytaj", plik)
+
+        Klik(F, "Button_Zapisz")
+
+        Assert.That(Log, Does.Contain("Błędny NIP: 5270000002 !"))
+        Assert.That(Zapytanie("SELECT van_kntkod FROM cdn.vatnag WHERE van_dokument = 'FV/2/11/2026'").Rows(0)(0), [Is].EqualTo("!NIEOKREŚLONY!"))
+    End Sub
+
+    <TestCase("0", "00-950", "Warszawa", "ul. Długa 5", "")>
+    <TestCase("1", "", "ul. Długa 5", "00-950 Warszawa", "")>
+    <TestCase("-1", "", "", "", "ul. Długa 5, 00-950 Warszawa")>
+    Public Sub Typ_kodowania_adresu_dzieli_adres_w_starym_formacie(ByVal pTyp As String, ByVal pPole3 As String, ByVal pPole4 As String, ByVal pPole5 As String, ByVal pPole24 As String)
+        Ustaw("Czy używać nowego formatu importu", "Nie")
+        Ustaw("Typ kodowania adresu", pTyp)
+        F = Otworz_Form1()
+
+        Klik(F, "Button_Wczytaj", Dane("JPK_FA.xml"))
+
+        Ustaw("Typ kodowania adresu", "0")
+        Dim faktura As String() = CType(Pole(F, "tbl_Faktury_FA"), ArrayList)(0)
+        Assert.That({faktura(3), faktura(4), faktura(5), faktura(24)}, [Is].EqualTo({pPole3, pPole4, pPole5, pPole24}))
+    End Sub
+
+    <Test>
+    Public Sub Plik_w_innej_wersji_niz_1_0_jest_odrzucany()
+        Ustaw("Czy używać nowego formatu importu", "Nie")
+        F = Otworz_Form1()
+
+        Klik(F, "Button_Wczytaj", Dane("JPK_V7.xml"))
+
+        Assert.That(Komunikaty.Single, Does.Contain("To nie jest plik JPK_FA!"))
+        Assert.That(F.Button_Zapisz.Enabled, [Is].False)
+    End Sub
+
+    <Test>
+    Public Sub Forma_platnosci_bez_mapowania_wstrzymuje_import()
+        F = Otworz_Form1()
+        Klik(F, "Button_Wczytaj", Dane("JPK_FA.xml"))
+
+        Klik(F, "Button_Plik_XLS_Platnosci", Dane("bez_mapowania.xlsx"))
+
+        Assert.That(Komunikaty.Single, Does.Contain("Nie znalazłem mapowania formy płatności"))
+        Assert.That(F.Button_Zapisz.Enabled, [Is].False)
+    End Sub
+
+    <Test>
+    Public Sub Ponowny_import_jest_odrzucany_jako_duplikat()
+        F = Otworz_Form1()
+        Klik(F, "Button_Wczytaj", Dane("JPK_FA.xml"))
+        Klik(F, "Button_Zapisz")
+
+        Klik(F, "Button_Wczytaj", Dane("JPK_FA.xml"))
+        Klik(F, "Button_Zapisz")
+
+        Assert.That(Zapytanie("SELECT count(*) FROM cdn.vatnag").Rows(0)(0), [Is].EqualTo(5))
+        Assert.That(Log, Does.Contain("duplikacja z dokumentem(ami): FV/1/11/2026"))
+    End Sub
+
+    <TestCase("Nie"), TestCase("Tak")>
+    Public Sub Wersja_demo_importuje_najwyzej_10_dokumentow(ByVal pNowy_Format As String)
+        Ustaw("Czy używać nowego formatu importu", pNowy_Format)
+        ' Twelve invoices: FV/1's invoice and position repeated under twelve numbers.
+        Dim plik As String = Zmieniony_JPK_FA(
+            Function(t)
+                Dim faktura As String = Regex.Match(t, "<tns:Faktura>\s*<tns:KodWaluty>PLN</tns:KodWaluty>\s*<tns:P_1>2026-11-05</tns:P_1>.*?</tns:Faktura>\s*", RegexOptions.Singleline).Value
+                Dim wiersz As String = Regex.Match(t, "<tns:FakturaWiersz>\s*<tns:P_2B>FV/1/11/2026</tns:P_2B>.*?</tns:FakturaWiersz>\s*", RegexOptions.Singleline).Value
+                Dim faktury As String = "", wiersze As String = ""
+                For i As Integer = 1 To 12
+                    faktury &= faktura.Replace("FV/1/11/2026", "FV/" & i & "/12/2026")
+                    wiersze &= wiersz.Replace("FV/1/11/2026", "FV/" & i & "/12/2026")
+                Next
+                t = Regex.Replace(t, "<tns:Faktura>.*</tns:Faktura>\s*", faktury, RegexOptions.Singleline).Replace("<tns:LiczbaFaktur>5<", "<tns:LiczbaFaktur>12<")
+                Return Regex.Replace(t, "<tns:FakturaWiersz>.*</tns:FakturaWiersz>\s*", wiersze, RegexOptions.Singleline)
+            End Function)
+        F = Otworz_Form1()
+        Klik(F, "Button_Wczytaj", plik)
+
+        Klik(F, "Button_Zapisz")
+
+        Assert.That(Zapytanie("SELECT count(*) FROM cdn.vatnag").Rows(0)(0), [Is].EqualTo(10))
+        Assert.That(Log, Does.Contain("Wersja DEMO przenosi max 10 dokumentów"))
+    End Sub
+
+End Class

@@ -82,7 +82,7 @@ Public Module Pomocnik
                 CType(Pole(dialog, "openSaveButton"), Button).PerformClick()
                 Exit For
             ElseIf TypeOf okno Is Form_Komunikat AndAlso okno.Visible Then
-                Komunikaty.Add(CType(okno, Form_Komunikat).Tekst)
+                Komunikaty.Add(CType(okno, Form_Komunikat).Label_Tekst.Text)
                 CType(okno, Form_Komunikat).Przyciski(0).PerformClick()
                 Exit For
             End If
@@ -118,3 +118,23 @@ Public Module Pomocnik
     End Function
 
 End Module
+
+''' <summary>A fixture whose tests open Form1 on a fresh stand-in database, the new reader chosen.</summary>
+<Apartment(Threading.ApartmentState.STA)>
+Public MustInherit Class Test_Form1
+
+    Protected F As JK_ImportVAT_JPK.Form1
+
+    <SetUp>
+    Public Sub Przygotuj()
+        Odnow_Baze()
+        Ustaw("Czy używać nowego formatu importu", "Tak")
+    End Sub
+
+    <TearDown>
+    Public Sub Zamknij()
+        If F IsNot Nothing Then F.Close()
+        F = Nothing
+    End Sub
+
+End Class

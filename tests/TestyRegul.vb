@@ -4,22 +4,9 @@ Imports JK_Bibliotekax_4
 Imports NUnit.Framework
 
 ''' <summary>The rules and error paths the jobs rest on.</summary>
-<TestFixture, Apartment(Threading.ApartmentState.STA)>
+<TestFixture>
 Public Class TestyRegul
-
-    Private F As JK_ImportVAT_JPK.Form1
-
-    <SetUp>
-    Public Sub Przygotuj()
-        Odnow_Baze()
-        Ustaw("Czy używać nowego formatu importu", "Tak")
-    End Sub
-
-    <TearDown>
-    Public Sub Zamknij()
-        If F IsNot Nothing Then F.Close()
-        F = Nothing
-    End Sub
+    Inherits Test_Form1
 
     ' A copy of the test JPK_FA changed by pZmiana, in the temporary folder.
     Private Function Zmieniony_JPK_FA(ByVal pZmiana As Func(Of String, String)) As String

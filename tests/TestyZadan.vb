@@ -2,22 +2,9 @@ Imports JK_Bibliotekax_4
 Imports NUnit.Framework
 
 ''' <summary>One test for each job the window offers, through Form1 as the program runs it.</summary>
-<TestFixture, Apartment(Threading.ApartmentState.STA)>
+<TestFixture>
 Public Class TestyZadan
-
-    Private F As JK_ImportVAT_JPK.Form1
-
-    <SetUp>
-    Public Sub Przygotuj()
-        Odnow_Baze()
-        Ustaw("Czy używać nowego formatu importu", "Tak")
-    End Sub
-
-    <TearDown>
-    Public Sub Zamknij()
-        If F IsNot Nothing Then F.Close()
-        F = Nothing
-    End Sub
+    Inherits Test_Form1
 
     <Test>
     Public Sub Program_sie_uruchamia_z_lista_firm()

@@ -109,12 +109,6 @@ Namespace JK_Bibliotekax_4
             JK_ESC_Zanotuj(False)
         End Sub
 
-        ''' <summary>Every line of the log, one per line.</summary>
-        Public Function Form_Status_Opis_Tekst() As String
-            If _Okno Is Nothing OrElse _Okno.IsDisposed Then Return ""
-            Return String.Join(Environment.NewLine, _Okno.LV_Opis.Items.Cast(Of ListViewItem).Select(Function(w) w.Text))
-        End Function
-
         ' The window, made on first use and shown over the program's main form.
         Private Function Okno_Pokaz() As Form_Status
             If _Okno Is Nothing OrElse _Okno.IsDisposed Then _Okno = New Form_Status

@@ -50,7 +50,7 @@ Namespace JK_Bibliotekax_4
     End Module
 
     ''' <summary>
-    ''' The message window: an icon, the text (Tekst) and a row of buttons (Przyciski); the first
+    ''' The message window: an icon, the text (Label_Tekst) and a row of buttons (Przyciski); the first
     ''' button answers Enter, the last one ESC.
     ''' </summary>
     Public Class Form_Komunikat
@@ -96,13 +96,6 @@ Namespace JK_Bibliotekax_4
             AcceptButton = Przyciski(0)
             CancelButton = Przyciski(Przyciski.Count - 1)
         End Sub
-
-        ''' <summary>The text shown, with its line breaks.</summary>
-        Public ReadOnly Property Tekst As String
-            Get
-                Return Label_Tekst.Text
-            End Get
-        End Property
 
     End Class
 

@@ -69,17 +69,17 @@ Namespace CDNBase
                 Case "CDN.KONTRAHENCI"
                     Return New Kolekcja(Me, "kontrahenci", "knt_kntid", Function(w) New CDNHeal.Kontrahent(w))
                 Case "CDN.WALUTY"
-                    Return New Kolekcja(Me, "waluty", "wna_walutaid", Function(w) New CDNHeal.Waluta(w))
+                    Return New Kolekcja(Me, "waluty", "wna_walutaid", Function(w) New CDNHeal.Waluta With {.Wiersz = w})
                 Case "CDN.REJESTRYVAT"
                     Return New Kolekcja(Me, "vatnag", "van_vanid", Function(w) New CDNRVAT.VAT(Me, w))
                 Case "CDN.FORMYPLATNOSCI"
-                    Return New Kolekcja(Me, "formyplatnosci", "fpl_fplid", Function(w) New CDNHeal.FormaPlatnosci(w))
+                    Return New Kolekcja(Me, "formyplatnosci", "fpl_fplid", Function(w) New CDNHeal.FormaPlatnosci With {.Wiersz = w})
                 Case "CDN.TYPYKURSOWWALUT"
-                    Return New Kolekcja(Me, "typykursowwalut", "wku_wkuid", Function(w) New CDNHeal.TypKursuWaluty(w))
+                    Return New Kolekcja(Me, "typykursowwalut", "wku_wkuid", Function(w) New CDNHeal.TypKursuWaluty With {.Wiersz = w})
                 Case "CDN.KATEGORIE"
-                    Return New Kolekcja(Me, "kategorie", "kat_katid", Function(w) New CDNHeal.Kategoria(w))
+                    Return New Kolekcja(Me, "kategorie", "kat_katid", Function(w) New CDNHeal.Kategoria With {.Wiersz = w})
                 Case "CDN.KONTA"
-                    Return New Kolekcja(Me, "konta", "acc_accid", Function(w) New CDNKH.Konto(w))
+                    Return New Kolekcja(Me, "konta", "acc_accid", Function(w) New CDNKH.Konto With {.Wiersz = w})
                 Case Else
                     Throw New ArgumentException("Nieznany obiekt: " & ProgID)
             End Select

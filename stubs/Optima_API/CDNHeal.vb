@@ -289,12 +289,7 @@ Namespace CDNHeal
     ''' A currency, row of cdn.waluty, with its rate: system amount = amount * KursM / KursL.
     ''' </summary>
     Public Class Waluta
-
-        Friend ReadOnly Wiersz As Rekord
-
-        Friend Sub New(Wiersz As Rekord)
-            Me.Wiersz = Wiersz
-        End Sub
+        Inherits Obiekt_Rekordu
 
         Friend ReadOnly Property Symbol As String
             Get
@@ -320,39 +315,21 @@ Namespace CDNHeal
     ''' A payment form, row of cdn.formyplatnosci.
     ''' </summary>
     Public Class FormaPlatnosci
-
-        Friend ReadOnly Wiersz As Rekord
-
-        Friend Sub New(Wiersz As Rekord)
-            Me.Wiersz = Wiersz
-        End Sub
-
+        Inherits Obiekt_Rekordu
     End Class
 
     ''' <summary>
     ''' A type of exchange rate, row of cdn.typykursowwalut.
     ''' </summary>
     Public Class TypKursuWaluty
-
-        Friend ReadOnly Wiersz As Rekord
-
-        Friend Sub New(Wiersz As Rekord)
-            Me.Wiersz = Wiersz
-        End Sub
-
+        Inherits Obiekt_Rekordu
     End Class
 
     ''' <summary>
     ''' A category, row of cdn.kategorie.
     ''' </summary>
     Public Class Kategoria
-
-        Friend ReadOnly Wiersz As Rekord
-
-        Friend Sub New(Wiersz As Rekord)
-            Me.Wiersz = Wiersz
-        End Sub
-
+        Inherits Obiekt_Rekordu
     End Class
 
 End Namespace

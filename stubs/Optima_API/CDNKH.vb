@@ -7,12 +7,7 @@ Namespace CDNKH
     ''' An account of one accounting period.
     ''' </summary>
     Public Class Konto
-
-        Friend ReadOnly Wiersz As Rekord
-
-        Friend Sub New(Wiersz As Rekord)
-            Me.Wiersz = Wiersz
-        End Sub
+        Inherits Obiekt_Rekordu
 
         Friend ReadOnly Property Numer As String
             Get

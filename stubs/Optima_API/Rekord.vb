@@ -45,6 +45,15 @@ Friend Module Baza
 End Module
 
 ''' <summary>
+''' An object of the API that is one row of its table, which the session reads and saves.
+''' </summary>
+Public MustInherit Class Obiekt_Rekordu
+
+    Friend Wiersz As Rekord
+
+End Class
+
+''' <summary>
 ''' One row of table cdn.Tabela with primary key Klucz: the values read or set, the columns
 ''' changed since the last save, and whether the row is still to be inserted.
 ''' </summary>

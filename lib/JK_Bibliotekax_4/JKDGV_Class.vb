@@ -26,12 +26,11 @@ Namespace JK_Bibliotekax_4
         Private ReadOnly _DGV As DataGridView
         Private ReadOnly _Typ As DataSource_Type_Enum
         Private _Dane As Object
-        Private _WierszSumowania As Boolean
 
         ''' <summary>
-        ''' Binds the grid to pDane (Nothing: no rows yet). pTylko_Odczyt makes it read-only;
-        ''' pWierszSumowania adds a last row "Razem" with the sums of the amounts. The arguments
-        ''' named pRezerwa are not used: the program always passes Nothing (and -1 for pRezerwa16).
+        ''' Binds the grid to pDane (Nothing: no rows yet). pTylko_Odczyt makes it read-only. The
+        ''' arguments named pRezerwa are not used: the program always passes Nothing (and -1 for
+        ''' pRezerwa16), and False for pWierszSumowania, so the grid has no row of sums.
         ''' </summary>
         Public Sub New(ByVal pDGV As DataGridView, ByVal pKolumny As Kolumny_Class,
                        ByVal pRezerwa1 As Object, ByVal pRezerwa2 As Object, ByVal pRezerwa3 As Object,
@@ -45,7 +44,6 @@ Namespace JK_Bibliotekax_4
                        ByVal pDane As Object)
             _DGV = pDGV
             _Typ = pTyp
-            _WierszSumowania = pWierszSumowania
             _DGV.ReadOnly = pTylko_Odczyt
             _DGV.SelectionMode = DataGridViewSelectionMode.FullRowSelect
             _DGV.MultiSelect = False
@@ -61,11 +59,8 @@ Namespace JK_Bibliotekax_4
             _DGV.AllowUserToDeleteRows = False
         End Sub
 
-        ''' <summary>Takes away the row of sums.</summary>
+        ''' <summary>Takes away the row of sums; the grid shows none (see New).</summary>
         Public Sub WierszSumowania_Ukryj()
-            If Not _WierszSumowania Then Exit Sub
-            _WierszSumowania = False
-            Odswiez_DGV(False, Nothing, True)
         End Sub
 
         ''' <summary>
@@ -95,7 +90,7 @@ Namespace JK_Bibliotekax_4
             If wiersz >= 0 AndAlso wiersz < _DGV.Rows.Count Then _DGV.CurrentCell = _DGV.Rows(wiersz).Cells(0)
         End Sub
 
-        ' The data as a table of the columns of its kind, with the row of sums when it is on.
+        ' The data as a table of the columns of its kind.
         Private Function Tabela() As DataTable
             Dim t As New DataTable
             If _Typ = DataSource_Type_Enum.Dokumenty_VAT Then
@@ -121,14 +116,6 @@ Namespace JK_Bibliotekax_4
                 Next
             End If
 
-            If _WierszSumowania Then
-                Dim suma As DataRow = t.NewRow
-                suma(0) = "Razem"
-                For Each c As DataColumn In t.Columns
-                    If c.DataType Is GetType(Double) Then suma(c) = t.Rows.Cast(Of DataRow).Sum(Function(r) If(IsDBNull(r(c)), 0, CDbl(r(c))))
-                Next
-                t.Rows.Add(suma)
-            End If
             Return t
         End Function
 

@@ -8,6 +8,7 @@ set -euo pipefail
 katalog="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
 
 # One run at a time: a second one waits for the first (the lock is this script itself).
+# The server started below must not inherit the lock (9<&-), or the next run waits for ever.
 exec 9<"$katalog/baza.sh"
 flock 9
 
@@ -48,7 +49,7 @@ if ! polaczenie_dziala; then
     [ "$port" = "$PGPORT" ] || blad "cluster $wersja/$nazwa listens on $port, not on PGPORT=$PGPORT"
 
     if [ "$status" != online ]; then
-        pg_ctlcluster "$wersja" "$nazwa" start || blad "could not start cluster $wersja/$nazwa"
+        pg_ctlcluster "$wersja" "$nazwa" start 9<&- || blad "could not start cluster $wersja/$nazwa"
     fi
 
     for _ in $(seq 1 30); do

@@ -1,5 +1,3 @@
-Imports Microsoft.Win32
-
 Namespace JK_Bibliotekax_4
 
     ''' <summary>
@@ -27,10 +25,8 @@ Namespace JK_Bibliotekax_4
                                                 ByVal pRezerwa7 As Object,
                                                 ByVal pTyp As JK_Struktury.MyApp_CFG_Parametry_Class.MyApp_CFG_Parametry_Enum_Typ,
                                                 ByVal pRezerwa8 As Object, ByVal pRezerwa9 As Object) As Object
-            Using klucz As RegistryKey = Registry.CurrentUser.OpenSubKey(Klucz_CFG(Module_JK_Tabele.__OPT_Aktualna_Baza))
-                Dim wartosc As Object = If(klucz Is Nothing, Nothing, klucz.GetValue(pNazwa))
-                Return If(wartosc Is Nothing, pDomyslna, wartosc.ToString)
-            End Using
+            Dim wartosc As Object = Wartosc_Z_Klucza(Klucz_CFG(Module_JK_Tabele.__OPT_Aktualna_Baza), pNazwa)
+            Return If(wartosc Is Nothing, pDomyslna, wartosc.ToString)
         End Function
 
         ''' <summary>
@@ -42,9 +38,7 @@ Namespace JK_Bibliotekax_4
                                  ByVal pRezerwa4 As Object, ByVal pRezerwa5 As Object, ByVal pRezerwa6 As Object,
                                  ByVal pTyp As JK_Struktury.MyApp_CFG_Parametry_Class.MyApp_CFG_Parametry_Enum_Typ,
                                  ByVal pRezerwa7 As Object, ByVal pRezerwa8 As Object)
-            Using klucz As RegistryKey = Registry.CurrentUser.CreateSubKey(Klucz_CFG(pBaza))
-                klucz.SetValue(pNazwa, If(pWartosc, ""))
-            End Using
+            Zapisz_W_Kluczu(Klucz_CFG(pBaza), pNazwa, pWartosc)
         End Sub
 
         ' The program's key, CFG, then the database ("" when no database is open yet).

@@ -64,6 +64,11 @@ Namespace JK_Bibliotekax_4
             Next
         End Sub
 
+        ' Where pOkno stands centred over pNad.
+        Friend Function JK_Srodek(ByVal pOkno As Form, ByVal pNad As Form) As Point
+            Return New Point(pNad.Left + (pNad.Width - pOkno.Width) \ 2, pNad.Top + (pNad.Height - pOkno.Height) \ 2)
+        End Function
+
         ' The colour of a background, Color.Empty where the control keeps its own.
         Friend Function JK_Kolor_Tla(ByVal pTlo As _Tlo) As Color
             Select Case pTlo

@@ -22,10 +22,6 @@ Namespace JK_Bibliotekax_4
     ''' </summary>
     Public Module JK_Module_Optima
 
-        ' The Optima the library signed in to last, and that sign-in; Nothing when signed out.
-        Private _OPT_Application As CDNBase.Application
-        Private _OPT_Login As Object
-
         ''' <summary>
         ''' Fills the form's company list (TSCB_Wielofirmowosc) with the companies Optima's
         ''' configuration database lists, and selects the current one (the one Ustal_Connection
@@ -58,12 +54,7 @@ Namespace JK_Bibliotekax_4
             Try
                 If firma = "" Then Throw New Exception("Nie wybrano firmy.")
 
-                ' A sign-in left from an earlier import is released first.
-                Wylogowanie()
-
-                _OPT_Login = pApplication.Login(operator_OPT, haslo, firma)
-                _OPT_Application = pApplication
-                pLogin = _OPT_Login
+                pLogin = pApplication.Login(operator_OPT, haslo, firma)
                 Return True
             Catch ex As Exception
                 Call JK_Komunikat(JK_Funkcje_Graficzne._Tlo._komunikat_czerwone, JK_Funkcje_Graficzne._Ikona._error, "Logowanie do Optimy",
@@ -72,10 +63,11 @@ Namespace JK_Bibliotekax_4
             End Try
         End Function
 
-        ''' <summary>Signs out: the library lets go of its Login and Application.</summary>
+        ''' <summary>
+        ''' Signs out. The library keeps no sign-in of its own, and the stand-in's Login holds no
+        ''' session on the server, so there is nothing to release.
+        ''' </summary>
         Public Sub Wylogowanie(Optional ByVal pLogin As Object = Nothing, Optional ByVal pParametr As Boolean = False)
-            _OPT_Login = Nothing
-            _OPT_Application = Nothing
         End Sub
 
     End Module

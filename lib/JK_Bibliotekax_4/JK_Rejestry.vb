@@ -16,10 +16,8 @@ Namespace JK_Bibliotekax_4
         ''' MyApp_Par_Dodatkowe, or "" when it was not registered either.
         ''' </summary>
         Public Function Rejestr_Odczytaj(ByVal pNazwa As String, Optional ByVal pWspolny As Boolean = False) As String
-            Using klucz As RegistryKey = Registry.CurrentUser.OpenSubKey(Klucz_Programu(pWspolny))
-                Dim wartosc As Object = If(klucz Is Nothing, Nothing, klucz.GetValue(pNazwa))
-                If wartosc IsNot Nothing Then Return wartosc.ToString
-            End Using
+            Dim wartosc As Object = Wartosc_Z_Klucza(Klucz_Programu(pWspolny), pNazwa)
+            If wartosc IsNot Nothing Then Return wartosc.ToString
             Dim parametr = MyApp_Par_Dodatkowe.Znajdz(pNazwa)
             Return If(parametr Is Nothing, "", If(parametr.Domyslna, ""))
         End Function
@@ -29,7 +27,19 @@ Namespace JK_Bibliotekax_4
         ''' the program's own.
         ''' </summary>
         Public Sub Rejestr_Zapisz(ByVal pNazwa As String, ByVal pWartosc As String, ByVal pWspolny As Boolean)
-            Using klucz As RegistryKey = Registry.CurrentUser.CreateSubKey(Klucz_Programu(pWspolny))
+            Zapisz_W_Kluczu(Klucz_Programu(pWspolny), pNazwa, pWartosc)
+        End Sub
+
+        ' The value of pNazwa under the current user's key pKlucz, Nothing when either is missing.
+        Friend Function Wartosc_Z_Klucza(ByVal pKlucz As String, ByVal pNazwa As String) As Object
+            Using klucz As RegistryKey = Registry.CurrentUser.OpenSubKey(pKlucz)
+                Return If(klucz Is Nothing, Nothing, klucz.GetValue(pNazwa))
+            End Using
+        End Function
+
+        ' Saves pNazwa under the current user's key pKlucz, making the key when it is missing.
+        Friend Sub Zapisz_W_Kluczu(ByVal pKlucz As String, ByVal pNazwa As String, ByVal pWartosc As String)
+            Using klucz As RegistryKey = Registry.CurrentUser.CreateSubKey(pKlucz)
                 klucz.SetValue(pNazwa, If(pWartosc, ""))
             End Using
         End Sub

@@ -29,7 +29,7 @@ Namespace JK_Bibliotekax_4
                 Case Else : kolor = Color.Navy : pogrubiony = True
             End Select
 
-            For Each linia In tekst.Replace(vbCrLf, vbLf).Replace("|", vbLf).Split(CChar(vbLf))
+            For Each linia In Linie(tekst)
                 Dim wiersz As ListViewItem = okno.LV_Opis.Items.Add(linia)
                 wiersz.ForeColor = kolor
                 If pogrubiony Then wiersz.Font = okno.Czcionka_Pogrubiona
@@ -114,12 +114,15 @@ Namespace JK_Bibliotekax_4
             If _Okno Is Nothing OrElse _Okno.IsDisposed Then _Okno = New Form_Status
             If Not _Okno.Visible Then
                 Dim glowne As Form = Application.OpenForms.OfType(Of Form_Pusta).FirstOrDefault()
-                If glowne IsNot Nothing Then
-                    _Okno.Location = New Point(glowne.Left + (glowne.Width - _Okno.Width) \ 2, glowne.Top + (glowne.Height - _Okno.Height) \ 2)
-                End If
+                If glowne IsNot Nothing Then _Okno.Location = JK_Srodek(_Okno, glowne)
                 _Okno.Show(glowne)
             End If
             Return _Okno
+        End Function
+
+        ' The lines of a text in which "|" and line breaks start a new line.
+        Private Function Linie(ByVal pTekst As String) As String()
+            Return pTekst.Replace(vbCrLf, vbLf).Replace("|", vbLf).Split(CChar(vbLf))
         End Function
 
         ' Going down the last steps, the last one of a depth smaller than pPoziom.
@@ -137,7 +140,7 @@ Namespace JK_Bibliotekax_4
                                 ByVal pObraz As _TN_Image, ByVal pTlo As _Tlo)
             Dim tekst As String = If(pTekst, "")
             pWezel.ToolTipText = tekst
-            pWezel.Text = String.Join(" | ", tekst.Replace(vbCrLf, vbLf).Replace("|", vbLf).Split(New Char() {CChar(vbLf)}, StringSplitOptions.RemoveEmptyEntries))
+            pWezel.Text = String.Join(" | ", Linie(tekst).Where(Function(l) l <> ""))
             pWezel.ImageKey = pOkno.Klucz_Obrazu(pObraz)
             pWezel.SelectedImageKey = pWezel.ImageKey
             pWezel.BackColor = JK_Kolor_Tla(pTlo)

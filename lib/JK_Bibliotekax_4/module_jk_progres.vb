@@ -6,7 +6,7 @@ Namespace JK_Bibliotekax_4
         ''' <summary>Shows the window, without waiting, centred over the form and owned by it.</summary>
         Public Sub JK_Progres_Pokaz_Center_Form(ByVal pForm As Form, ByVal pProgres As JK_Progress)
             pProgres.Label.Text = "Proszę czekać..."
-            pProgres.Location = New Point(pForm.Left + (pForm.Width - pProgres.Width) \ 2, pForm.Top + (pForm.Height - pProgres.Height) \ 2)
+            pProgres.Location = JK_Srodek(pProgres, pForm)
             If Not pProgres.Visible Then pProgres.Show(pForm)
             pProgres.Refresh()
         End Sub

@@ -405,15 +405,6 @@ Namespace CDNRVAT
             Next
         End Sub
 
-        Private Shared Sub Wykonaj(conn As NpgsqlConnection, tr As NpgsqlTransaction, Sql As String, ParamArray Parametry() As Object)
-            Using cmd As New NpgsqlCommand(Sql, conn, tr)
-                For i As Integer = 0 To Parametry.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, If(Parametry(i), DBNull.Value))
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
-        End Sub
-
     End Class
 
     ''' <summary>

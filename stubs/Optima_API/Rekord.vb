@@ -30,16 +30,33 @@ Friend Module Baza
         Dim tbl As New DataTable
         Using conn As New NpgsqlConnection(Polaczenie)
             conn.Open()
-            Using cmd As New NpgsqlCommand(Sql, conn)
-                For i As Integer = 0 To Parametry.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, If(Parametry(i), DBNull.Value))
-                Next
+            Using cmd As NpgsqlCommand = Polecenie(conn, Nothing, Sql, Parametry)
                 Using da As New NpgsqlDataAdapter(cmd)
                     da.Fill(tbl)
                 End Using
             End Using
         End Using
         Return tbl
+    End Function
+
+    ''' <summary>
+    ''' Runs a statement with parameters @p0, @p1 ... in the transaction.
+    ''' </summary>
+    Friend Sub Wykonaj(conn As NpgsqlConnection, tr As NpgsqlTransaction, Sql As String, ParamArray Parametry() As Object)
+        Using cmd As NpgsqlCommand = Polecenie(conn, tr, Sql, Parametry)
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A command with the values as parameters @p0, @p1 ... (Nothing as NULL).
+    ''' </summary>
+    Friend Function Polecenie(conn As NpgsqlConnection, tr As NpgsqlTransaction, Sql As String, Parametry() As Object) As NpgsqlCommand
+        Dim cmd As New NpgsqlCommand(Sql, conn, tr)
+        For i As Integer = 0 To Parametry.Length - 1
+            cmd.Parameters.AddWithValue("p" & i, If(Parametry(i), DBNull.Value))
+        Next
+        Return cmd
     End Function
 
 End Module
@@ -134,10 +151,7 @@ Friend Class Rekord
         Dim kolumny As List(Of String) = If(Nowy, Pola.Keys.Where(Function(k) Not k.Equals(Klucz, StringComparison.OrdinalIgnoreCase)).ToList, Zmienione)
         If Not Nowy And kolumny.Count = 0 Then Return
 
-        Using cmd As New NpgsqlCommand("", conn, tr)
-            For i As Integer = 0 To kolumny.Count - 1
-                cmd.Parameters.AddWithValue("p" & i, If(Pola(kolumny(i)), DBNull.Value))
-            Next
+        Using cmd As NpgsqlCommand = Polecenie(conn, tr, "", kolumny.Select(Function(k) Pola(k)).ToArray)
             If Nowy Then
                 If kolumny.Count = 0 Then
                     cmd.CommandText = "INSERT INTO cdn." & Tabela & " DEFAULT VALUES RETURNING " & Klucz

@@ -34,6 +34,7 @@ Partial Public Class Form1
 
             ' Dodam pierwszy Kontrahent
             Dim pNazwa = pPodmiot.Nip_Pelny.ToUpper.Replace("BRAK", "").Replace(" ", "").Replace("-", "").Trim
+            Dim pAkronim As String = Nothing
 
             ' Names of three characters or fewer are emptied, so "BRAK" or "PL" alone ends up as
             ' "". For example, "PL 123-456-78-90" becomes "PL1234567890" and is kept.
@@ -97,12 +98,12 @@ Partial Public Class Form1
                                     pNIP = CLng(pNazwa)
 
                                     ' Clearing pNazwa leaves NipE blank. The acronym then comes
-                                    ' only from the code prefix, and stays empty when there is no
-                                    ' code.
+                                    ' from the code prefix, or else is the announced tick count.
                                     If nKontrahent.NumerNIP.SprawdzNIP("", pNazwa) = 0 Then 'NIP jest inny niż PL
-                                        JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłędny NIP: " + pNazwa + " !|Akronimem kontrahenta będzie: " & Now.Ticks, False, "", False, False)
+                                        pAkronim = Now.Ticks
+                                        JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłędny NIP: " + pNazwa + " !|Akronimem kontrahenta będzie: " & pAkronim, False, "", False, False)
 
-                                        Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błędny NIP: " + pNazwa + " !|Akronimem kontrahenta będzie: " & Now.Ticks, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
+                                        Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błędny NIP: " + pNazwa + " !|Akronimem kontrahenta będzie: " & pAkronim, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
                                         pNazwa = ""
                                     End If
 
@@ -120,10 +121,10 @@ Partial Public Class Form1
                                 If Not pPodmiot.Kod.ToString.ToUpper.Trim = "" Then
                                     nKontrahent.Akronim = Me.Przedrostek_dla_kontrahentow_ZSI + pPodmiot.Kod
                                 Else
-                                    nKontrahent.Akronim = pNazwa
+                                    nKontrahent.Akronim = If(pAkronim, pNazwa)
                                 End If
                             Else
-                                nKontrahent.Akronim = pNazwa
+                                nKontrahent.Akronim = If(pAkronim, pNazwa)
                             End If
 
                             nKontrahent.NipE = pNazwa
@@ -161,9 +162,10 @@ Partial Public Class Form1
                 End If
 
                 ' A blank currency or PLN leaves the counterparty's currency untouched. Quotes are
-                ' doubled for the filter, so "US'D" is looked up as 'US''D'.
+                ' doubled for the filter, so "US'D" is looked up as 'US''D'. The currency comes from
+                ' the session that saves the counterparty.
                 If Waluta.Trim <> "" And Waluta.Trim.ToUpper <> "PLN" Then
-                    Dim _Waluta As CDNHeal.Waluta = JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='" + Waluta.Trim.Replace("'", "''") + "'")
+                    Dim _Waluta As CDNHeal.Waluta = sesja_KNT.CreateObject("CDN.Waluty").Item("WNa_Symbol='" + Waluta.Trim.Replace("'", "''") + "'")
                     nKontrahent.Waluta = _Waluta
                 End If
 

@@ -7,6 +7,7 @@ Partial Public Class Form1
     Public Function Dodaj_KNT(ByVal pom_tab_TraNag_row As Object, ByVal _AutoNumer_KNT As Boolean) As CDNHeal.Kontrahent
         Dim _NIP_NUMERYCZNIE As Long
         Dim pom_NIP As String
+        Dim pom_Akronim As String = Nothing
         Dim Pom_Waluta As CDNHeal.Waluta
         Dim tablica_UE As String()
 
@@ -79,12 +80,13 @@ Partial Public Class Form1
                                     ' the value unchanged as acronym and NIP.
                                     _NIP_NUMERYCZNIE = pom_NIP
 
-                                    ' SprawdzNIP returning 0 means the number was rejected. The
-                                    ' cleared value is then written as both acronym and NipE.
+                                    ' SprawdzNIP returning 0 means the number was rejected. NipE is
+                                    ' then left empty and the announced tick count is the acronym.
                                     If rKontrahent_KNT.NumerNIP.SprawdzNIP("", pom_NIP) = 0 Then
+                                        pom_Akronim = Now.Ticks
 
-                                        Call Form_Status_Dodaj_Opis("#PBłędny NIP: " & pom_NIP & " !|Akronimem kontrahenta będzie: " & Now.Ticks, False, "", False, False)
-                                        Call Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błędny NIP: " & pom_NIP & " !|Akronimem kontrahenta będzie: " & Now.Ticks, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
+                                        Call Form_Status_Dodaj_Opis("#PBłędny NIP: " & pom_NIP & " !|Akronimem kontrahenta będzie: " & pom_Akronim, False, "", False, False)
+                                        Call Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błędny NIP: " & pom_NIP & " !|Akronimem kontrahenta będzie: " & pom_Akronim, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
 
                                         pom_NIP = ""
                                     End If
@@ -96,7 +98,7 @@ Partial Public Class Form1
                             End If
 
 
-                            rKontrahent_KNT.Akronim = pom_NIP
+                            rKontrahent_KNT.Akronim = If(pom_Akronim, pom_NIP)
                             rKontrahent_KNT.NipE = pom_NIP
 
                         Else
@@ -130,7 +132,7 @@ Partial Public Class Form1
                 End If
 
                 'WALUTA
-                Pom_Waluta = JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='" & pom_tab_TraNag_row(23).Trim().Replace("'", "''") & "'")
+                Pom_Waluta = sesja_KNT.CreateObject("CDN.Waluty").Item("WNa_Symbol='" & pom_tab_TraNag_row(23).Trim().Replace("'", "''") & "'")
                 rKontrahent_KNT.Waluta = Pom_Waluta
 
                 'Adres

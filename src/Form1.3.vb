@@ -222,8 +222,8 @@ Partial Public Class Form1
                         ' Columns come in net/VAT pairs (7/8, 9/10, 11/12, 13/14). The rate is VAT
                         ' × 100 / net rounded to a whole number, e.g. 100 and 23 give 23. Amounts
                         ' have "." replaced by "," before conversion, which assumes a comma
-                        ' decimal separator. Each pair has its own Try, so an error in one pair
-                        ' does not stop the later pairs.
+                        ' decimal separator. An error in any pair fails the whole invoice, which
+                        ' is then logged and not saved.
                         If ((Row_Faktura(7) <> "") AndAlso (Row_Faktura(7).ToString.Replace(".", ",")) <> 0) Then
                             Eldef = VAT.Elementy.AddNew
                             Eldef.Stawka = Math.Round(CDbl(Row_Faktura(8).ToString.Replace(".", ",")) * 100 / Row_Faktura(7).ToString.Replace(".", ","), 0, MidpointRounding.AwayFromZero)
@@ -250,7 +250,7 @@ Partial Public Class Form1
                             platnosci_z_XLS_pola_Dodatkowe(VAT.Dokument, Eldef)
                         End If
                     Catch ex As Exception
-                        Module_JK_Funkcje.oo()
+                        Throw
                     End Try
 
                     Try
@@ -274,6 +274,7 @@ Partial Public Class Form1
                             platnosci_z_XLS_pola_Dodatkowe(VAT.Dokument, Eldef)
                         End If
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     Try
@@ -297,7 +298,7 @@ Partial Public Class Form1
                             platnosci_z_XLS_pola_Dodatkowe(VAT.Dokument, Eldef)
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     Try
@@ -321,7 +322,7 @@ Partial Public Class Form1
                             platnosci_z_XLS_pola_Dodatkowe(VAT.Dokument, Eldef)
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     Try
@@ -387,6 +388,7 @@ Partial Public Class Form1
                             platnosci_z_XLS_pola_Dodatkowe(VAT.Dokument, Eldef)
                         End If
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     Try
@@ -408,6 +410,7 @@ Partial Public Class Form1
                             platnosci_z_XLS_pola_Dodatkowe(VAT.Dokument, Eldef)
                         End If
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     Try
@@ -426,7 +429,7 @@ Partial Public Class Form1
                             platnosci_z_XLS_pola_Dodatkowe(VAT.Dokument, Eldef)
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     Try
@@ -447,7 +450,7 @@ Partial Public Class Form1
                             platnosci_z_XLS_pola_Dodatkowe(VAT.Dokument, Eldef)
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     ' Extra postings are built only for the sales register, and only when the
@@ -598,14 +601,15 @@ Partial Public Class Form1
                         Dim items_v7 As New ArrayList
                         items_v7 = V7(8)
                         If (items_v7.Count > 0) Then
-                            ' Only the first code entry is checked here, and only when its type is
-                            ' 3. Type-3 entries further down the list are added by neither pass.
-                            If (items_v7(0)(0) = 3) Then
-                                LS_v7 = LS_v7 + 1
-                                Dim Kodv7 As String = ""
-                                Kodv7 = items_v7(0)(1) & ""
-                                VAT.DodajKodJPKV7Bezwarunkowo(Kodv7)
-                            End If
+                            ' Every type-3 entry is added here, wherever it stands in the list.
+                            For Each Kod_v7 As Object In items_v7
+                                If (Kod_v7(0) = 3) Then
+                                    LS_v7 = LS_v7 + 1
+                                    Dim Kodv7 As String = ""
+                                    Kodv7 = Kod_v7(1) & ""
+                                    VAT.DodajKodJPKV7Bezwarunkowo(Kodv7)
+                                End If
+                            Next
                         End If
                     End If
 

@@ -76,9 +76,10 @@ Partial Public Class Form1
                     If pp > 0 Then
                         KodWaluty = Mid(Zawartosc_pliku, pp + Len("DomyslnyKodWaluty>")).Trim
                         KodWaluty = Mid(KodWaluty, 1, InStr(KodWaluty, "<") - 1)
-                    Else
+                    ElseIf InStr(Zawartosc_pliku, "KodWaluty>") > 0 Then
                         ' "KodWaluty>" also matches the end of "DomyslnyKodWaluty>", so this
-                        ' branch is reached only when the header tag is absent.
+                        ' branch is reached only when the header tag is absent. A file with no
+                        ' currency tag at all keeps PLN.
                         pp = InStr(Zawartosc_pliku, "KodWaluty>")
                         KodWaluty = Mid(Zawartosc_pliku, pp + "KodWaluty>".Length).Trim
                         KodWaluty = Mid(KodWaluty, 1, InStr(KodWaluty, "<") - 1)
@@ -224,7 +225,9 @@ Partial Public Class Form1
                                                         If ComboBox_ImportDoRejestru.Text = "Zakupu" Then
                                                             Faktura(2) = pojedyncza.Replace(przedrostek & "P_3C>", "").Replace(przyrostek & "P_3C>", "").Replace("<![CDATA[", "").Replace("]]>", "").Trim
                                                         End If
-                                                    Case przedrostek & "P_3B>"
+                                                    Case If(ComboBox_ImportDoRejestru.Text <> "Zakupu", przedrostek & "P_3B>", przedrostek & "P_3D>")
+                                                        ' The buyer's address for sales, the seller's (P_3D)
+                                                        ' for the purchase register.
                                                         Dim Adres_tmp As String
                                                         If ComboBox_ImportDoRejestru.Text <> "Zakupu" Then
                                                             Adres_tmp = pojedyncza.Replace(przedrostek & "P_3B>", "").Replace(przyrostek & "P_3B>", "").Trim
@@ -472,21 +475,19 @@ Partial Public Class Form1
                             Dim Faktura_Wiersz As String = Mid(Zawartosc_pliku, InStr(Zawartosc_pliku, przedrostek & "FakturaWiersz>") + Len(przedrostek & "FakturaWiersz>"))
                             Faktura_Wiersz = Mid(Faktura_Wiersz, 1, InStr(Faktura_Wiersz, przyrostek & "FakturaWierszCtrl>") - 1).Trim
 
-                            ' These literals carry no prefix, so they match only when the prefix
-                            ' is "<" and "</".
-                            Faktura_Wiersz = Faktura_Wiersz.Replace("<FakturaWiersz>", "")
+                            Faktura_Wiersz = Faktura_Wiersz.Replace(przedrostek & "FakturaWiersz>", "")
 
-                            Dim Faktura_Wiersz_() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(Faktura_Wiersz, "</FakturaWiersz>", StringSplitOptions.None)
+                            Dim Faktura_Wiersz_() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(Faktura_Wiersz, przyrostek & "FakturaWiersz>", StringSplitOptions.None)
 
                             Dim koniec As Integer
                             Dim koniec_rok As String
                             For Each Pojedyncza_Faktura_Wiersz In Faktura_Wiersz_
                                 ' Items without P_2B are skipped. An item is attached only to the
                                 ' first invoice whose P_2A equals its P_2B.
-                                koniec = InStr(Pojedyncza_Faktura_Wiersz, "<P_2B>")
+                                koniec = InStr(Pojedyncza_Faktura_Wiersz, przedrostek & "P_2B>")
                                 If koniec > 0 Then
-                                    koniec_rok = Mid(Pojedyncza_Faktura_Wiersz, InStr(Pojedyncza_Faktura_Wiersz, "<P_2B>") + Len("<P_2B>"))
-                                    koniec_rok = Mid(koniec_rok, 1, InStr(koniec_rok, "</P_2B>") - 1)
+                                    koniec_rok = Mid(Pojedyncza_Faktura_Wiersz, InStr(Pojedyncza_Faktura_Wiersz, przedrostek & "P_2B>") + Len(przedrostek & "P_2B>"))
+                                    koniec_rok = Mid(koniec_rok, 1, InStr(koniec_rok, przyrostek & "P_2B>") - 1)
 
                                     For Each Faktura In tbl_Faktury_FA
                                         ' Fak refers to the same array stored in tbl_Faktury_FA,
@@ -496,7 +497,7 @@ Partial Public Class Form1
                                             ' The text after "</P_2B>" is appended with "^" as a
                                             ' terminator. Two items for one invoice give
                                             ' "item1^item2^".
-                                            Fak(26) &= Mid(Pojedyncza_Faktura_Wiersz, InStr(Pojedyncza_Faktura_Wiersz, "</P_2B>") + Len("</P_2B>")).Trim & "^"
+                                            Fak(26) &= Mid(Pojedyncza_Faktura_Wiersz, InStr(Pojedyncza_Faktura_Wiersz, przyrostek & "P_2B>") + Len(przyrostek & "P_2B>")).Trim & "^"
                                             Exit For
                                         End If
                                     Next

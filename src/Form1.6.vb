@@ -399,12 +399,13 @@ Partial Public Class Form1
                                     Else
                                         Dim wrzuć_dane As Boolean
 
-                                        If Akt_Nr_dokumentu <> _Dokument_VAT.NrDokumentu Then
+                                        If Akt_Nr_dokumentu <> Nr_dokumentu_upper Then
                                             ' A row whose number differs is still taken when the
                                             ' invoice number contains one of the registry words
                                             ' and also contains the row number. Example: invoice
                                             ' FV/1/KOR with the word KOR takes rows numbered FV/1.
-                                            wrzuć_dane = _Teskt_rozbijany.Any(Function(tekst) InStr(Nr_dokumentu_upper, tekst, CompareMethod.Binary) > 0) AndAlso InStr(Nr_dokumentu_upper, Akt_Nr_dokumentu, CompareMethod.Binary) > 0
+                                            ' An empty word matches nothing.
+                                            wrzuć_dane = _Teskt_rozbijany.Any(Function(tekst) tekst <> "" AndAlso InStr(Nr_dokumentu_upper, tekst, CompareMethod.Binary) > 0) AndAlso InStr(Nr_dokumentu_upper, Akt_Nr_dokumentu, CompareMethod.Binary) > 0
                                         Else
                                             wrzuć_dane = True
                                         End If
@@ -517,7 +518,9 @@ Partial Public Class Form1
                         Next El_FAktury
 
                     Catch ex As Exception
-                        JK_Bibliotekax_4.Module_JK_Funkcje.oo()
+                        ' An invoice that can't be read stops the load with a message, and
+                        ' saving stays disabled.
+                        Throw
                     End Try
 
                     JK_Bibliotekax_4.Module_JK_Funkcje.oo()

@@ -122,7 +122,9 @@ Partial Public Class Form1
                         JK_Progres.Label.Text = "Wczytywanie faktur: " & loop_int
 
                         ' Only sales rows with the attribute typ="G", in double quotes, are
-                        ' matched. Each pass cuts the text just past the next opening tag.
+                        ' matched. Each pass cuts the text just past the next opening tag, and
+                        ' the read ends when none is left.
+                        If InStr(ReadNewText, If(JPK_Z_TNS, "<tns:", "<") & "SprzedazWiersz typ=" & Chr(34) & "G" & Chr(34) & ">") = 0 Then Exit While
                         ReadNewText = Mid(ReadNewText, InStr(ReadNewText, If(JPK_Z_TNS, "<tns:", "<") & "SprzedazWiersz typ=" & Chr(34) & "G" & Chr(34) & ">") + Len(If(JPK_Z_TNS, "<tns:", "<") & "SprzedazWiersz typ=" & Chr(34) & "G" & Chr(34) & ">")).Trim
                         If ReadNewText = "" Then
                             Exit While
@@ -222,6 +224,7 @@ Partial Public Class Form1
                     End While
                     If Koniec Then
                         JK_Progres_Ukryj(JK_Progres)
+                        ff.Close()
                         Exit Sub
                     End If
                     ' With 12 matched rows, the button reads "Otwórz plik JPK V7 XML, liczba

@@ -53,17 +53,18 @@ Partial Public Class Form1
                 Dim selStr = "SELECT " & CStr(IIf(Module_JK_Licencja._Czy_Wersja_Demo = True, " TOP  10 ", "")) & " * FROM [" & JK_Rejestry.Rejestr_Odczytaj("Nazwa arkusza do importu płatności") _
                     .ToString().Trim() & "$]"
 
-                Dim _connection As New OleDbConnection(connStr)
-                _connection.Open()
-                Dim command As OleDbCommand = New OleDbCommand(selStr, _connection)
-                Dim adapter As OleDbDataAdapter = New OleDbDataAdapter(command)
+                Using _connection As New OleDbConnection(connStr)
+                    _connection.Open()
+                    Dim command As OleDbCommand = New OleDbCommand(selStr, _connection)
+                    Dim adapter As OleDbDataAdapter = New OleDbDataAdapter(command)
 
-                'Wypełniam dane w tablicy 
-                adapter.Fill(_dt)
-                adapter.Dispose()
-                command.Dispose()
-                _connection.Close()
-                _connection.Dispose()
+                    'Wypełniam dane w tablicy 
+                    adapter.Fill(_dt)
+                    adapter.Dispose()
+                    command.Dispose()
+                    _connection.Close()
+                    _connection.Dispose()
+                End Using
 
                 ' Failing to delete schema.ini does not stop the import.
                 Try
@@ -74,17 +75,17 @@ Partial Public Class Form1
                     Module_JK_Funkcje.oo()
                 End Try
 
-                Dim nazwa_pola_nr_dokumnetu As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem dokumentu").ToString().Trim()
+                Dim nazwa_pola_nr_dokumnetu As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem dokumentu").ToString().Trim().Replace(".", "#")
                 Dim nazwa_pola_data_platnosci As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z terminem płatności").ToString().Trim()
-                ' The OLE DB provider returns header names with "." replaced by "#", so the
+                ' The OLE DB provider returns header names with "." replaced by "#", so each
                 ' configured name has to be changed the same way to match the column.
                 nazwa_pola_data_platnosci = nazwa_pola_data_platnosci.Replace(".", "#")
-                Dim nazwa_pola_ksef As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem KSeF").ToString().Trim()
+                Dim nazwa_pola_ksef As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem KSeF").ToString().Trim().Replace(".", "#")
                 Dim nazwa_pola_kat As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z kategorią").ToString().Trim()
                 nazwa_pola_kat = nazwa_pola_kat.Replace(".", "#")
                 Dim nazwa_pola_kat_inf As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z opisem kategorii").ToString().Trim()
                 nazwa_pola_kat_inf = nazwa_pola_kat_inf.Replace(".", "#")
-                Dim nazwa_pola_forma_platnosci As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z formą płatności").ToString().Trim()
+                Dim nazwa_pola_forma_platnosci As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z formą płatności").ToString().Trim().Replace(".", "#")
                 Dim mapowania_form_platnosci As String = JK_Rejestry.Rejestr_Odczytaj("Mapowania form płatności (arkusz do Optimy)").ToString().Trim()
                 ' Each entry has the form "sheet value^accounting value", and entries are
                 ' separated by ";".
@@ -154,10 +155,10 @@ Partial Public Class Form1
                         opis_kategorii = ""
                     End If
 
-                    ' Each entry holds six items in a fixed order: document number, due date as
-                    ' yyyy-MM-dd text, mapped payment method, category, category description and
-                    ' KSeF number. Code that reads the list depends on this order.
-                    tbl_FakturyPlatnosci.Add(New Object() {row(nazwa_pola_nr_dokumnetu), _
+                    ' Each entry holds six items in a fixed order: document number ("" for an empty
+                    ' cell), due date as yyyy-MM-dd text, mapped payment method, category, category
+                    ' description and KSeF number. Code that reads the list depends on this order.
+                    tbl_FakturyPlatnosci.Add(New Object() {row(nazwa_pola_nr_dokumnetu) & "", _
                                                            Format(row(nazwa_pola_data_platnosci), "yyyy-MM-dd"), _
                                                            forma_platnosci, _
                                                            kategoria, _
@@ -169,6 +170,7 @@ Partial Public Class Form1
             Catch ex As Exception
                 JK_Progres_Ukryj(JK_Progres)
                 Module_Komunikat.JK_Komunikat(_Tlo.Szare, _Ikona.Blad, "Błąd", ex.Message)
+                Button_Zapisz.Enabled = False
 
             End Try
 

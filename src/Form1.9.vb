@@ -176,7 +176,8 @@ Partial Public Class Form1
                             Form_StatusTree_Opis_AddNew(1, "Brak rozpoznanych pozycji dokumentu " & VAT.Dokument & ", dokument zostanie zapisany z wartością 0 (ZERO)!", 2, -1, 20, False, 1, 2)
                         End If
                     Catch ex As Exception
-                        oo()
+                        ' A position that fails fails the whole document, which is then not saved.
+                        Throw
                     End Try
                     oo()
 
@@ -315,14 +316,15 @@ Partial Public Class Form1
                         Dim kody_JPK_V7 As New ArrayList
                         kody_JPK_V7 = zapis_z_tabeli_kody8.Item(8)
                         If kody_JPK_V7.Count > 0 Then
-                            ' A type-3 code is added only when it is the first entry in the code
-                            ' list.
-                            If kody_JPK_V7(0)(0) = 3 Then
-                                kod38 += 1
-                                Dim s As String = ""
-                                s = (kody_JPK_V7(0)(1) & "").ToString
-                                VAT.DodajKodJPKV7Bezwarunkowo(s)
-                            End If
+                            ' Every type-3 code is added, wherever it stands in the code list.
+                            For Each kod3 In kody_JPK_V7
+                                If kod3(0) = 3 Then
+                                    kod38 += 1
+                                    Dim s As String = ""
+                                    s = (kod3(1) & "").ToString
+                                    VAT.DodajKodJPKV7Bezwarunkowo(s)
+                                End If
+                            Next
                         End If
                     End If
 

@@ -7,8 +7,8 @@ Module Module_OPT
 
 
     ''' <summary>
-    ''' Cached after the first lookup, so every fallback row gets this same object back and
-    ''' overwrites the values the previous row wrote.
+    ''' The unidentified counterparty last handed out. Each fallback row looks it up anew in a
+    ''' session of its own, so no row overwrites the values another row wrote.
     ''' </summary>
     Public JK_OPT_Nieokreslony As Object = Nothing
     Public przedrostek As String = "<"
@@ -16,10 +16,8 @@ Module Module_OPT
 
     Public Function JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe As Boolean, _Dodatkowe As String, _NIP As String, _Nazwa As String, _KodPocztowy As String, _Miasto As String, _Ulica As String)
 
-        If IsNothing(JK_OPT_Nieokreslony) Then
-            Dim sesjax As Object = JK_OPT_Login.CreateSession()
-            JK_OPT_Nieokreslony = sesjax.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
-        End If
+        Dim sesjax As Object = JK_OPT_Login.CreateSession()
+        JK_OPT_Nieokreslony = sesjax.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
 
         Dim kontrahent As Object
         kontrahent = System.Type.GetType("CDNHeal.Kontrahent")
@@ -32,8 +30,7 @@ Module Module_OPT
         kontrahent.Nazwa1 = Mid(_Nazwa.Trim(), 1, 50)
         kontrahent.Nazwa2 = Mid(_Nazwa.Trim(), 51, 50)
         kontrahent.Nazwa3 = Mid(_Nazwa.Trim(), 101, 50)
-        ' Only one address form is written, so on the shared object the other fields keep whatever
-        ' an earlier row left there.
+        ' Only one address form is written; the other fields keep what the record holds.
         If _czy_Dodatkowe = True Then
             kontrahent.Adres.Dodatkowe = _Dodatkowe.Trim
         Else

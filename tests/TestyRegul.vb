@@ -26,8 +26,9 @@ Public Class TestyRegul
         Assert.That({podmiot.Nip_Kraj, podmiot.Nip, podmiot.Nip_Pelny}, [Is].EqualTo({"", "5261040828", "5261040828"}))
     End Sub
 
-    <Test>
-    Public Sub Bledny_NIP_jest_zglaszany_i_daje_kontrahenta_nieokreslonego()
+    <TestCase("Nie"), TestCase("Tak")>
+    Public Sub Bledny_NIP_jest_zglaszany_a_akronimem_jest_zapowiedziany_numer(ByVal pNowy_Format As String)
+        Ustaw("Czy używać nowego formatu importu", pNowy_Format)
         Dim plik As String = Zmieniony_JPK_FA(Function(t) t.Replace("5270000001", "5270000002"))
         F = Otworz_Form1()
         Klik(F, "Button_Wczytaj", plik)
@@ -35,7 +36,9 @@ Public Class TestyRegul
         Klik(F, "Button_Zapisz")
 
         Assert.That(Log, Does.Contain("Błędny NIP: 5270000002 !"))
-        Assert.That(Zapytanie("SELECT van_kntkod FROM cdn.vatnag WHERE van_dokument = 'FV/2/11/2026'").Rows(0)(0), [Is].EqualTo("!NIEOKREŚLONY!"))
+        Dim akronim As String = Regex.Match(Log, "Akronimem kontrahenta będzie: (\d+)").Groups(1).Value
+        Assert.That(akronim, [Is].Not.Empty)
+        Assert.That(Zapytanie("SELECT van_kntkod FROM cdn.vatnag WHERE van_dokument = 'FV/2/11/2026'").Rows(0)(0), [Is].EqualTo(akronim))
     End Sub
 
     <TestCase("0", "00-950", "Warszawa", "ul. Długa 5", "")>
@@ -54,6 +57,76 @@ Public Class TestyRegul
     End Sub
 
     <Test>
+    Public Sub Rejestr_zakupu_bierze_nazwe_i_adres_sprzedawcy()
+        Ustaw("Czy używać nowego formatu importu", "Nie")
+        F = Otworz_Form1()
+        CType(Pole(F, "ComboBox_ImportDoRejestru"), ComboBox).Text = "Zakupu"
+
+        Klik(F, "Button_Wczytaj", Dane("JPK_FA.xml"))
+
+        Dim faktura As String() = CType(Pole(F, "tbl_Faktury_FA"), ArrayList)(0)
+        Assert.That({faktura(2), faktura(3), faktura(4), faktura(5), faktura(6)},
+                    [Is].EqualTo({"Sprzedawca Testowy Sp. z o.o.", "61-001", "Poznań", "ul. Polna 1", "9990000000"}))
+    End Sub
+
+    <Test>
+    Public Sub Stary_format_bez_kasowania_przedrostkow_daje_pozycje_faktur()
+        Ustaw("Czy używać nowego formatu importu", "Nie")
+        Ustaw("Kasuj przedrostki <Tak/Nie>", "Nie")
+        Ustaw("Przedrostek TNS lub NSVAT", "tns")
+        F = Otworz_Form1()
+
+        Klik(F, "Button_Wczytaj", Dane("JPK_FA.xml"))
+
+        Ustaw("Kasuj przedrostki <Tak/Nie>", "Tak")
+        Ustaw("Przedrostek TNS lub NSVAT", "NSVAT")
+        Dim faktura As String() = CType(Pole(F, "tbl_Faktury_FA"), ArrayList)(0)
+        Assert.That(faktura(26), Does.Contain("Usługa wdrożenia"))
+    End Sub
+
+    <Test>
+    Public Sub Pozycje_trafiaja_tylko_do_faktury_o_ich_numerze()
+        Dim slowa As String = "Dodatkowy tekst w numerze dokumentu aktywujący wyszukanie pozycji po fragmencie numeru. Opcja wymaga szegółowego sprawdzenia pozycji dokumentów zawierających ten tekst! (słowa rozdzielone znakiem ^)"
+        Ustaw(slowa, "")
+        ' 1/11/2026 stands inside 11/11/2026; the correction's number is in lower case.
+        Dim plik As String = Zmieniony_JPK_FA(Function(t) t.Replace("FV/1/11/2026", "1/11/2026").Replace("FV/2/11/2026", "11/11/2026").Replace("KOR/1/11/2026", "kor/1/11/2026"))
+        F = Otworz_Form1()
+
+        Klik(F, "Button_Wczytaj", plik)
+
+        Ustaw(slowa, "Korekta")
+        Dim dokumenty As JK_Struktury.Dokument_VAT_Class() = CType(Pole(F, "_DokumentyVAT"), JK_Struktury.Dokumenty_VAT_Class).Dokumenty_VAT
+        Assert.That(dokumenty.Select(Function(d) d.NrDokumentu & ":" & d.Pozycje.Sum(Function(p) p.Netto_Wal.Value)),
+                    [Is].EqualTo({"1/11/2026:1000", "11/11/2026:100", "FV/3/11/2026:500", "FV/4/11/2026:200", "kor/1/11/2026:-100"}))
+    End Sub
+
+    <Test>
+    Public Sub Faktura_bez_numeru_przerywa_wczytywanie()
+        Dim plik As String = Zmieniony_JPK_FA(Function(t) t.Replace("<tns:P_2A>FV/3/11/2026</tns:P_2A>", ""))
+        F = Otworz_Form1()
+
+        Klik(F, "Button_Wczytaj", plik)
+
+        Assert.That(Komunikaty.Count, [Is].EqualTo(1))
+        Assert.That(F.Button_Zapisz.Enabled, [Is].False)
+    End Sub
+
+    <TestCase("Nie"), TestCase("Tak")>
+    Public Sub Blad_kwoty_wstrzymuje_zapis_faktury(ByVal pNowy_Format As String)
+        Ustaw("Czy używać nowego formatu importu", pNowy_Format)
+        ' FV/2 loses its VAT amount (old format) and the net amount of its position (new format).
+        Dim plik As String = Zmieniony_JPK_FA(Function(t) t.Replace("<tns:P_14_2>8.00</tns:P_14_2>", "").Replace("<tns:P_11>100.00</tns:P_11>" & vbLf & "<tns:P_11A>108.00", "<tns:P_11A>108.00"))
+        F = Otworz_Form1()
+        Klik(F, "Button_Wczytaj", plik)
+
+        Klik(F, "Button_Zapisz")
+
+        Assert.That(Log, Does.Contain("Błąd generowania zapisu VAT!"))
+        Assert.That(Zapytanie("SELECT van_dokument FROM cdn.vatnag ORDER BY van_dokument").Rows.Cast(Of DataRow).Select(Function(w) w(0)),
+                    [Is].EqualTo({"FV/1/11/2026", "FV/3/11/2026", "FV/4/11/2026", "KOR/1/11/2026"}))
+    End Sub
+
+    <Test>
     Public Sub Plik_w_innej_wersji_niz_1_0_jest_odrzucany()
         Ustaw("Czy używać nowego formatu importu", "Nie")
         F = Otworz_Form1()
@@ -64,15 +137,35 @@ Public Class TestyRegul
         Assert.That(F.Button_Zapisz.Enabled, [Is].False)
     End Sub
 
-    <Test>
-    Public Sub Forma_platnosci_bez_mapowania_wstrzymuje_import()
+    ' An unmapped payment form; a mapping without its separator, which fails the read.
+    <TestCase("bez_mapowania.xlsx", "P^przelew;G^gotówka", "Nie znalazłem mapowania formy płatności")>
+    <TestCase("platnosci.xlsx", "P^przelew;G", "")>
+    Public Sub Blad_arkusza_platnosci_wstrzymuje_import(ByVal pArkusz As String, ByVal pMapowania As String, ByVal pKomunikat As String)
+        Dim mapowania As String = "Mapowania form płatności (arkusz do Optimy)"
         F = Otworz_Form1()
         Klik(F, "Button_Wczytaj", Dane("JPK_FA.xml"))
+        Ustaw(mapowania, pMapowania)
 
-        Klik(F, "Button_Plik_XLS_Platnosci", Dane("bez_mapowania.xlsx"))
+        Klik(F, "Button_Plik_XLS_Platnosci", Dane(pArkusz))
 
-        Assert.That(Komunikaty.Single, Does.Contain("Nie znalazłem mapowania formy płatności"))
+        Ustaw(mapowania, "P^przelew;G^gotówka")
+        Assert.That(Komunikaty.Single, Does.Contain(pKomunikat))
         Assert.That(F.Button_Zapisz.Enabled, [Is].False)
+    End Sub
+
+    <Test>
+    Public Sub Wiersz_arkusza_bez_numeru_nie_psuje_importu()
+        Ustaw("Nazwa pola z kategorią", "Kategoria")
+        F = Otworz_Form1()
+        Klik(F, "Button_Wczytaj", Dane("JPK_FA.xml"))
+        Klik(F, "Button_Plik_XLS_Platnosci", Dane("bez_numeru.xlsx"))
+
+        Klik(F, "Button_Zapisz")
+
+        Ustaw("Nazwa pola z kategorią", "")
+        Assert.That(Zapytanie("SELECT count(*) FROM cdn.vatnag").Rows(0)(0), [Is].EqualTo(5))
+        Assert.That(Zapytanie("SELECT k.kat_kodszczegol FROM cdn.vattab JOIN cdn.vatnag ON van_vanid = vat_vanid JOIN cdn.kategorie k ON k.kat_katid = vat_katid WHERE van_dokument = 'FV/2/11/2026'").Rows(0)(0),
+                    [Is].EqualTo("USŁUGI"))
     End Sub
 
     <Test>

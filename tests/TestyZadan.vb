@@ -55,6 +55,7 @@ Public Class TestyZadan
 
         Klik(F, "Button1", Dane("JPK_V7.xml"))
 
+        ' The row without typ="G" is not read.
         Assert.That(F.Button1.Text, [Is].EqualTo("Otwórz plik JPK V7 XML, liczba faktur: 2"))
         Dim kody As ArrayList = F.tbl_FakturyVAT7
         Assert.That(CType(kody(0), ArrayList)(5), [Is].EqualTo("FV/1/11/2026"))
@@ -108,7 +109,8 @@ Public Class TestyZadan
         Assert.That(fv1("van_termin"), [Is].EqualTo(#12/1/2026#))
         Assert.That(fv1("kody"), [Is].EqualTo("GTU_12,TP"))
         Assert.That(fv2("fpl_nazwa"), [Is].EqualTo("gotówka"))
-        Assert.That(fv2("kody"), [Is].EqualTo("GTU_05"))
+        ' The document type is added though it follows the GTU code.
+        Assert.That(fv2("kody"), [Is].EqualTo("FP,GTU_05"))
         Assert.That(Zapytanie("SELECT k.kat_kodszczegol FROM cdn.vattab JOIN cdn.vatnag ON van_vanid = vat_vanid JOIN cdn.kategorie k ON k.kat_katid = vat_katid WHERE van_dokument = 'FV/2/11/2026'").Rows(0)(0),
                     [Is].EqualTo("USŁUGI"))
         ' The buyer with no NIP abroad gets the OSS country of its address.

@@ -278,7 +278,7 @@ Partial Public Class Form1
                             platnosci_z_XLS_pola_Dodatkowe(VAT.Dokument, Element)
                         End If
                     Catch ex As Exception
-                        oo()
+                        Throw
                     End Try
 
                     '-----------------------------------------------------------------------------------------------
@@ -314,7 +314,7 @@ Partial Public Class Form1
 
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     '-----------------------------------------------------------------------------------------------
@@ -348,7 +348,7 @@ Partial Public Class Form1
 
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
                     '-----------------------------------------------------------------------------------------------
                     '----Zapisy 4 - Python wiersz 13 do 14
@@ -382,7 +382,7 @@ Partial Public Class Form1
 
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     '-----------------------------------------------------------
@@ -462,7 +462,7 @@ Partial Public Class Form1
 
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     '-----------------------------------------------------------
@@ -493,7 +493,7 @@ Partial Public Class Form1
 
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
                     '-----------------------------------------------------------
                     '----Zapisy 7 - Python wiersz 19 
@@ -521,7 +521,7 @@ Partial Public Class Form1
 
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     '-----------------------------------------------------------------------------------------------
@@ -551,7 +551,7 @@ Partial Public Class Form1
 
                         End If
                     Catch ex As Exception
-
+                        Throw
                     End Try
                     '---------------------------------------------------------
                     '---Kwoty dodatkowe
@@ -702,19 +702,20 @@ Partial Public Class Form1
                         End If
                     Next
 
-                    ' Only the first entry of the list is checked for type 3, so a type 3 entry in
-                    ' a later position adds no code.
+                    ' Every type 3 entry of the list adds its code, wherever it stands.
                     If Czy_GV Then
                         Dim Licznik As Integer = 0
                         Dim Linijki_arraylist As New ArrayList
                         Linijki_arraylist = Faktura_poz(8)
                         If Linijki_arraylist.Count > 0 Then
-                            If Linijki_arraylist(0)(0) = 3 Then
-                                Licznik = Licznik + 1
-                                Dim Kod_str As String = ""
-                                Kod_str = (Linijki_arraylist(0)(1) & "").ToString
-                                VAT.DodajKodJPKV7Bezwarunkowo(Kod_str)
-                            End If
+                            For Each Linijka In Linijki_arraylist
+                                If Linijka(0) = 3 Then
+                                    Licznik = Licznik + 1
+                                    Dim Kod_str As String = ""
+                                    Kod_str = (Linijka(1) & "").ToString
+                                    VAT.DodajKodJPKV7Bezwarunkowo(Kod_str)
+                                End If
+                            Next
                         End If
 
                     End If

@@ -42,7 +42,8 @@ Partial Public Class Form1
                If pos > 0 Then
                   wal = Mid(tekst, pos + Len("DomyslnyKodWaluty>")).Trim
                   wal = Mid(wal, 1, InStr(wal, "<") - 1)
-               Else
+               ElseIf InStr(tekst, "KodWaluty>") > 0 Then
+                  ' A file with no currency tag at all keeps the default.
                   pos = InStr(tekst, "KodWaluty>")
                   wal = Mid(tekst, pos + "KodWaluty>".Length).Trim
                   wal = Mid(wal, 1, InStr(wal, "<") - 1)
@@ -161,7 +162,9 @@ Partial Public Class Form1
                                           If Not ComboBox_ImportDoRejestru.Text = "Zakupu" Then pola(2) = w.Replace(przedrostek & "P_3A>", "").Replace(przyrostek & "P_3A>", "").Replace("<![CDATA[", "").Replace("]]>", "").Trim()
                                        Case przedrostek & "P_3C>"
                                           If ComboBox_ImportDoRejestru.Text = "Zakupu" Then pola(2) = w.Replace(przedrostek & "P_3C>", "").Replace(przyrostek & "P_3C>", "").Replace("<![CDATA[", "").Replace("]]>", "").Trim()
-                                       Case przedrostek & "P_3B>"
+                                       Case If(ComboBox_ImportDoRejestru.Text = "Zakupu", przedrostek & "P_3D>", przedrostek & "P_3B>")
+                                          ' The buyer's address for sales, the seller's (P_3D) for
+                                          ' the purchase register.
                                           Dim adres As String
                                           If Not ComboBox_ImportDoRejestru.Text = "Zakupu" Then
                                              adres = w.Replace(przedrostek & "P_3B>", "").Replace(przyrostek & "P_3B>", "").Trim()
@@ -274,7 +277,7 @@ Partial Public Class Form1
                                           ' For the purchase register the tax ID comes from P_4B.
                                           ' For sales, P_5A and P_5B are joined with no separator,
                                           ' e.g. "PL" followed by the number.
-                                          If ComboBox_ImportDoRejestru.Text = "Zakupu" Then pola(6) = w.Replace(przedrostek & "P_4B>", "").Replace(przyrostek & "P_4B>", "")
+                                          If ComboBox_ImportDoRejestru.Text = "Zakupu" Then pola(6) = w.Replace(przedrostek & "P_4B>", "").Replace(przyrostek & "P_4B>", "").Trim()
                                        Case przedrostek & "P_5A>"
                                           If Not ComboBox_ImportDoRejestru.Text = "Zakupu" Then
                                              pola(6) &= w.Replace(przedrostek & "P_5A>", "").Replace(przyrostek & "P_5A>", "").Trim()
@@ -284,7 +287,7 @@ Partial Public Class Form1
                                              pola(6) &= w.Replace(przedrostek & "P_5B>", "").Replace(przyrostek & "P_5B>", "").Trim()
                                           End If
                                        Case przedrostek & "P_6>"
-                                          pola(25) = w.Replace(przedrostek & "P_6>", "").Replace(przyrostek & "P_6>", "")
+                                          pola(25) = w.Replace(przedrostek & "P_6>", "").Replace(przyrostek & "P_6>", "").Trim()
                                        Case przedrostek & "P_15>"
                                           ' P_15 is stored only when the register option read at
                                           ' the start is "TAK", compared without regard to case.
@@ -404,24 +407,22 @@ Partial Public Class Form1
                      czytaj_liczba_faktur = Mid(czytaj_liczba_faktur, 1, InStr(czytaj_liczba_faktur, przyrostek & "LiczbaFaktur>") - 1).Trim
                      liczba_faktur = czytaj_liczba_faktur
 
-                     ' The literal FakturaWiersz and P_2B tags below carry no prefix, so they
-                     ' match only when the file has none or the prefixes were removed above.
                      Dim czytaj_FaktuWiersz As String = Mid(tekst, InStr(tekst, przedrostek & "FakturaWiersz>") + Len(przedrostek & "FakturaWiersz>"))
                      czytaj_FaktuWiersz = Mid(czytaj_FaktuWiersz, 1, InStr(czytaj_FaktuWiersz, przyrostek & "FakturaWierszCtrl>") - 1).Trim
-                     czytaj_FaktuWiersz = czytaj_FaktuWiersz.Replace("<FakturaWiersz>", "")
-                     Dim FakturaWiersz_tab() As String = JK_Split(czytaj_FaktuWiersz, "</FakturaWiersz>", StringSplitOptions.None)
+                     czytaj_FaktuWiersz = czytaj_FaktuWiersz.Replace(przedrostek & "FakturaWiersz>", "")
+                     Dim FakturaWiersz_tab() As String = JK_Split(czytaj_FaktuWiersz, przyrostek & "FakturaWiersz>", StringSplitOptions.None)
 
                      For Each w In FakturaWiersz_tab   ' przelatuję przez linie P_2B - informacja o wygenerowaniu faktury
-                        Dim pozycja_p2b = InStr(w, "<P_2B>")
+                        Dim pozycja_p2b = InStr(w, przedrostek & "P_2B>")
                         If pozycja_p2b > 0 Then
-                           Dim szukana_faktura As String = Mid(w, InStr(w, "<P_2B>") + Len("<P_2B>"))
-                           szukana_faktura = Mid(szukana_faktura, 1, InStr(szukana_faktura, "</P_2B>") - 1)
+                           Dim szukana_faktura As String = Mid(w, InStr(w, przedrostek & "P_2B>") + Len(przedrostek & "P_2B>"))
+                           szukana_faktura = Mid(szukana_faktura, 1, InStr(szukana_faktura, przyrostek & "P_2B>") - 1)
                            For Each t As String() In tbl_Faktury_FA
                               If t(1) = szukana_faktura Then
                                  ' The text after P_2B is appended to the first invoice whose
                                  ' number in slot 1 equals P_2B exactly, each row ending with "^".
                                  ' An invoice with three rows gets three "^"-terminated parts.
-                                 t(26) &= Mid(w, InStr(w, "</P_2B>") + Len("</P_2B>")).Trim & "^"
+                                 t(26) &= Mid(w, InStr(w, przyrostek & "P_2B>") + Len(przyrostek & "P_2B>")).Trim & "^"
                                  Exit For
                               End If
                            Next

@@ -397,7 +397,9 @@ Partial Public Class Form1
 
                         Next
                     Catch ex As Exception
-                        oo()
+                        ' An invoice that can't be read stops the load with a message, and saving
+                        ' stays disabled.
+                        Throw
                     End Try
 
                     oo()
@@ -421,7 +423,7 @@ Partial Public Class Form1
 
                             Numer = Mid(Numer, 1, InStr(Numer, "</P_2B>") - 1)
 
-                            For XYZ = 0 To _DokumentyVAT.Dokumenty_VAT.Length - 1
+                            For XYZ = 0 To If(_DokumentyVAT.Dokumenty_VAT, New Dokument_VAT_Class() {}).Length - 1
 
                                 Dim DP As Dokument_VAT_Class = _DokumentyVAT.Dokumenty_VAT(XYZ)
 

@@ -139,7 +139,8 @@ Partial Public Class Form1
 
                         ' Only rows whose opening tag reads exactly SprzedazWiersz typ="G" are
                         ' matched. The text before the tag and the tag itself are cut off, so the
-                        ' remaining file shrinks with each pass.
+                        ' remaining file shrinks with each pass; the read ends when none is left.
+                        If InStr(plik, IIf(wczytane_prefiks = True, "<tns:", "<") & "SprzedazWiersz typ=""G"">") = 0 Then Exit Do
                         plik = Mid(plik, InStr(plik, IIf(wczytane_prefiks = True, "<tns:", "<") & "SprzedazWiersz typ=""G"">") + Len(IIf(wczytane_prefiks = True, "<tns:", "<") & "SprzedazWiersz typ=""G"">")).Trim
 
                         If plik = "" Then Exit Do
@@ -278,6 +279,7 @@ Partial Public Class Form1
 
                     If blad = True Then
                         Call module_jk_progres.JK_Progres_Ukryj(JK_Progres)
+                        sr.Close()
                         Exit Sub
                     End If
 

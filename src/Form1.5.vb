@@ -342,8 +342,7 @@ Partial Public Class Form1
                                                         End Try
                                                     Case przedrostek & "P_4B>"
                                                         If ComboBox_ImportDoRejestru.Text = "Zakupu" Then
-                                                            ' Unlike the other values, this one is not trimmed.
-                                                            Faktura(6) = pojedyncza.Replace(przedrostek & "P_4B>", "").Replace(przyrostek & "P_4B>", "")
+                                                            Faktura(6) = pojedyncza.Replace(przedrostek & "P_4B>", "").Replace(przyrostek & "P_4B>", "").Trim
                                                         End If
                                                     Case przedrostek & "P_5A>"
                                                         If ComboBox_ImportDoRejestru.Text <> "Zakupu" Then
@@ -356,7 +355,7 @@ Partial Public Class Form1
                                                             Faktura(6) &= pojedyncza.Replace(przedrostek & "P_5B>", "").Replace(przyrostek & "P_5B>", "").Trim
                                                         End If
                                                     Case przedrostek & "P_6>" 'Faktura(25) = data sprzedaży
-                                                        Faktura(25) = pojedyncza.Replace(przedrostek & "P_6>", "").Replace(przyrostek & "P_6>", "")
+                                                        Faktura(25) = pojedyncza.Replace(przedrostek & "P_6>", "").Replace(przyrostek & "P_6>", "").Trim
                                                     Case przedrostek & "P_15>"
                                                         If P_15_tak = True Then
                                                             ' Any "false" text is removed, so a field holding

@@ -73,17 +73,18 @@ Partial Public Class Form1
 
             'Connect using OLE DB.
 
-            Dim cnn As New OleDb.OleDbConnection(excel_cnn_string)
-            cnn.Open()
+            Using cnn As New OleDb.OleDbConnection(excel_cnn_string)
+                cnn.Open()
 
-            Dim cmd As New OleDb.OleDbCommand(query_str, cnn)
-            Dim da As New OleDb.OleDbDataAdapter(cmd)
-            da.Fill(DT_Dane)
+                Dim cmd As New OleDb.OleDbCommand(query_str, cnn)
+                Dim da As New OleDb.OleDbDataAdapter(cmd)
+                da.Fill(DT_Dane)
 
-            da.Dispose()
-            cmd.Dispose()
-            cnn.Close()
-            cnn.Dispose()
+                da.Dispose()
+                cmd.Dispose()
+                cnn.Close()
+                cnn.Dispose()
+            End Using
 
             Try
                 ' A failed delete of schema.ini does not stop the import.
@@ -92,17 +93,17 @@ Partial Public Class Form1
                 oo()
             End Try
 
-            Dim pole_do_uzyskania_key As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem dokumentu", False).ToString.Trim
+            Dim pole_do_uzyskania_key As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem dokumentu", False).ToString.Trim.Replace(".", "#")
             Dim pole_do_uzyskania_termin As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z terminem płatności", False).ToString.Trim
             ' The Excel OLE DB provider turns "." in a header into "#", so a configured
-            ' "Termin.płatności" is looked up as "Termin#płatności".
+            ' "Termin.płatności" is looked up as "Termin#płatności"; so are the other names.
             pole_do_uzyskania_termin = pole_do_uzyskania_termin.Replace(".", "#")
-            Dim pole_do_uzyskania_ksef As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem KSeF", False).ToString.Trim
+            Dim pole_do_uzyskania_ksef As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem KSeF", False).ToString.Trim.Replace(".", "#")
             Dim pole_do_uzyskania_kategoria As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z kategorią", False).ToString.Trim
             pole_do_uzyskania_kategoria = pole_do_uzyskania_kategoria.Replace(".", "#")
             Dim pole_do_uzyskania_opis_kategorii As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z opisem kategorii", False).ToString.Trim
             pole_do_uzyskania_opis_kategorii = pole_do_uzyskania_opis_kategorii.Replace(".", "#")
-            Dim pole_do_uzyskania_forma_platnosci As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z formą płatności", False).ToString.Trim
+            Dim pole_do_uzyskania_forma_platnosci As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z formą płatności", False).ToString.Trim.Replace(".", "#")
             Dim Txt_mapowania_form_platnosci As String = JK_Rejestry.Rejestr_Odczytaj("Mapowania form płatności (arkusz do Optimy)", False).ToString.Trim
             ' The expected format is "source^target;source^target". For example,
             ' "Przelew^przelew;Gotówka^gotówka".
@@ -183,9 +184,9 @@ Partial Public Class Form1
                         opis_kategoria = row_platnosc(pole_do_uzyskania_opis_kategorii)
                     End If
                 End If
-                ' Each row is stored in this element order: document number, due date as
-                ' yyyy-MM-dd, mapped method, category, category description, KSeF number.
-                tbl_FakturyPlatnosci.Add(New Object() {row_platnosc(pole_do_uzyskania_key), Format(row_platnosc(pole_do_uzyskania_termin), "yyyy-MM-dd"), forma_platnosci, kategoria, opis_kategoria, ksef})
+                ' Each row is stored in this element order: document number ("" for an empty cell),
+                ' due date as yyyy-MM-dd, mapped method, category, category description, KSeF number.
+                tbl_FakturyPlatnosci.Add(New Object() {row_platnosc(pole_do_uzyskania_key) & "", Format(row_platnosc(pole_do_uzyskania_termin), "yyyy-MM-dd"), forma_platnosci, kategoria, opis_kategoria, ksef})
             Next
 
             Button_Plik_XLS_Platnosci.Text = "Otwórz plik XLS z płatnościami (opcjonalnie) (" & tbl_FakturyPlatnosci.Count & ")"
@@ -195,6 +196,7 @@ Partial Public Class Form1
             ' both paths.
             JK_Progres_Ukryj(JK_Progres)
             JK_Komunikat(_Tlo.Czerwone, _Ikona.Dialog_Zamykanie, "Błąd", ex.Message, "", _Button_Ikona.OK, "", _Button_Ikona.Brak, True, -1, DialogResult.OK, -1, "", _Button_Ikona.Brak, Nothing)
+            Button_Zapisz.Enabled = False
         End Try
 
         JK_Progres_Ukryj(JK_Progres)

@@ -544,7 +544,7 @@ Partial Public Class Form1
                             cd_nr_doc = Mid(xxx, InStr(xxx, "<P_2B>") + Len("<P_2B>"))
                             cd_nr_doc = Mid(cd_nr_doc, 1, InStr(cd_nr_doc, "</P_2B>") - 1)
 
-                            For zz As Integer = 0 To _DokumentyVAT.Dokumenty_VAT.Length - 1
+                            For zz As Integer = 0 To If(_DokumentyVAT.Dokumenty_VAT, New JK_Struktury.Dokument_VAT_Class() {}).Length - 1
 
                                 Dim _Dokument_VAT As JK_Struktury.Dokument_VAT_Class = _DokumentyVAT.Dokumenty_VAT(zz)
 

@@ -100,7 +100,7 @@ Partial Public Class Form1
                                 Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip = '" & JK_Faktura_VAT.Podmiot.Nip.Trim.Replace("'", "''") & "'")
                             End If
                         Else
-                            If Kontrahent_Waarzwa And JK_Faktura_VAT.Podmiot.Nip_Pelny.Trim <> "" Then
+                            If Kontrahent_Waarzwa Then
                                 Kontrahent = Dodaj_KNT_New(JK_Faktura_VAT.Podmiot, Kontrahent_Waarzwa, JK_Faktura_VAT.Waluta)
                             Else
                                 Kontrahent = Uzyj_KNT_Nieokreslony_New(Kontrahent, JK_Faktura_VAT.Podmiot)
@@ -193,8 +193,8 @@ Partial Public Class Form1
                         VAT.Termin = JK_Faktura_VAT.Termin
                     End If
 
-                    ' One Try covers all lines, so an exception skips the remaining lines, but the
-                    ' invoice is still checked and may be saved.
+                    ' One Try covers all lines; an exception fails the whole invoice, which is then
+                    ' not saved.
                     Try
                         'obsługa pozycji
                         For Each Pozycja As JK_Bibliotekax_4.JK_Struktury.Dokument_VAT_Class.Pozycja In JK_Faktura_VAT.Pozycje
@@ -209,7 +209,7 @@ Partial Public Class Form1
 
                         Next
                     Catch ex As Exception
-                        oo()
+                        Throw
                     End Try
 
                     'kwoty dodatkowe 
@@ -391,16 +391,17 @@ Partial Public Class Form1
                         Dim Lista_Pol As New ArrayList
                         Lista_Pol = Duplikacja_Dokumentu_Uwagi(8)
                         If Lista_Pol.Count > 0 Then
-                            ' A type 3 entry is added only when it is first in the list; later
-                            ' type 3 entries are added nowhere.
-                            If Lista_Pol(0)(0) = 3 Then
-                                li_Pola += 1
+                            ' Every type 3 entry is added, wherever it stands in the list.
+                            For Each Pole_3 In Lista_Pol
+                                If Pole_3(0) = 3 Then
+                                    li_Pola += 1
 
-                                Dim Uwaga As String = ""
-                                Uwaga = (Lista_Pol(0)(1) & "").ToString
+                                    Dim Uwaga As String = ""
+                                    Uwaga = (Pole_3(1) & "").ToString
 
-                                VAT.DodajKodJPKV7Bezwarunkowo(Uwaga)
-                            End If
+                                    VAT.DodajKodJPKV7Bezwarunkowo(Uwaga)
+                                End If
+                            Next
                         End If
                     End If
 

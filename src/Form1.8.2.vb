@@ -50,6 +50,7 @@ Partial Public Class Form1
 
             ' Strips "BRAK", spaces and dashes, so "PL 123-456-78-90" becomes "PL1234567890".
             Dim NIP As String = pPodmiot.Nip_Pelny.Replace("BRAK", "").Replace(" ", "").Replace("-", "").Trim()
+            Dim Akronim_Bledny_NIP As String = Nothing
             ' Three characters or fewer count as no tax number at all.
             If NIP.Length > 3 = False Then
                 NIP = ""
@@ -103,13 +104,15 @@ Partial Public Class Form1
                                 Try
                                     ' CLng throws on any non-digit, and the catch then sets Export
                                     ' = 1 and keeps the number as it is. A numeric number that
-                                    ' fails SprawdzNIP is cleared, so NipE stays empty.
+                                    ' fails SprawdzNIP is cleared, so NipE stays empty and the
+                                    ' announced tick count is the acronym.
                                     Dim testcode As Long = CLng(NIP)
                                     If KNT.NumerNIP.SprawdzNIP("", NIP) = 0 Then
+                                        Akronim_Bledny_NIP = Now.Ticks.ToString
 
-                                        Form_Status_Dodaj_Opis("#PBłędny NIP: " & NIP & " !|Akronimem kontrahenta będzie: " & Now.Ticks.ToString, False, "", False, False)
+                                        Form_Status_Dodaj_Opis("#PBłędny NIP: " & NIP & " !|Akronimem kontrahenta będzie: " & Akronim_Bledny_NIP, False, "", False, False)
 
-                                        Form_StatusTree_Opis_AddNew(_TN_Status._TS_Informacja, "Błędny NIP: " & NIP & " !|Akronimem kontrahenta będzie: " & Now.Ticks.ToString, _TN_Poziom._TP_Poziom_4, -1, _TN_Image._TI_Informacja, False, _Tlo._Przezroczyste, _TN_Poziom._TP_Poziom_0)
+                                        Form_StatusTree_Opis_AddNew(_TN_Status._TS_Informacja, "Błędny NIP: " & NIP & " !|Akronimem kontrahenta będzie: " & Akronim_Bledny_NIP, _TN_Poziom._TP_Poziom_4, -1, _TN_Image._TI_Informacja, False, _Tlo._Przezroczyste, _TN_Poziom._TP_Poziom_0)
 
                                         NIP = ""
 
@@ -127,7 +130,7 @@ Partial Public Class Form1
 
                                 KNT.Akronim = Przedrostek_dla_kontrahentow_ZSI & pPodmiot.Kod
                             Else
-                                KNT.Akronim = NIP
+                                KNT.Akronim = If(Akronim_Bledny_NIP, NIP)
                             End If
 
                             KNT.NipE = NIP
@@ -163,7 +166,7 @@ Partial Public Class Form1
                 If Waluta.Trim <> "" And Waluta.Trim.ToUpper <> "PLN" Then
                     Dim _Waluta As CDNHeal.Waluta
 
-                    _Waluta = JK_OPT_Sesja.CreateObject("CDN.Waluty").Item("WNa_Symbol='" & Waluta.Trim.Replace("'", "''") & "'")
+                    _Waluta = sesja_KNT.CreateObject("CDN.Waluty").Item("WNa_Symbol='" & Waluta.Trim.Replace("'", "''") & "'")
                     KNT.Waluta = _Waluta
 
                 End If

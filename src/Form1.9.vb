@@ -80,7 +80,7 @@ Partial Public Class Form1
                                 knt = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip = '" & FA_VAT.Podmiot.Nip.Trim.Replace("'", "''") & "'")
                             End If
                         Else
-                            If klientEX And Not FA_VAT.Podmiot.Nip_Pelny.Trim = "" Then
+                            If klientEX Then
                                 knt = Dodaj_KNT_New(FA_VAT.Podmiot, klientEX, FA_VAT.Waluta)
                             Else
                                 knt = Uzyj_KNT_Nieokreslony_New(knt, FA_VAT.Podmiot)

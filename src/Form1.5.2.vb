@@ -140,8 +140,10 @@ Partial Public Class Form1
                         ' Only rows whose opening tag reads exactly SprzedazWiersz typ="G" are
                         ' matched. The text before the tag and the tag itself are cut off, so the
                         ' remaining file shrinks with each pass; the read ends when none is left.
-                        If InStr(plik, IIf(wczytane_prefiks = True, "<tns:", "<") & "SprzedazWiersz typ=""G"">") = 0 Then Exit Do
-                        plik = Mid(plik, InStr(plik, IIf(wczytane_prefiks = True, "<tns:", "<") & "SprzedazWiersz typ=""G"">") + Len(IIf(wczytane_prefiks = True, "<tns:", "<") & "SprzedazWiersz typ=""G"">")).Trim
+                        Dim wiersz_G As String = IIf(wczytane_prefiks = True, "<tns:", "<") & "SprzedazWiersz typ=""G"">"
+                        Dim wiersz_G_poz As Integer = InStr(plik, wiersz_G)
+                        If wiersz_G_poz = 0 Then Exit Do
+                        plik = Mid(plik, wiersz_G_poz + Len(wiersz_G)).Trim
 
                         If plik = "" Then Exit Do
 

@@ -124,8 +124,10 @@ Partial Public Class Form1
                         ' Only sales rows with the attribute typ="G", in double quotes, are
                         ' matched. Each pass cuts the text just past the next opening tag, and
                         ' the read ends when none is left.
-                        If InStr(ReadNewText, If(JPK_Z_TNS, "<tns:", "<") & "SprzedazWiersz typ=" & Chr(34) & "G" & Chr(34) & ">") = 0 Then Exit While
-                        ReadNewText = Mid(ReadNewText, InStr(ReadNewText, If(JPK_Z_TNS, "<tns:", "<") & "SprzedazWiersz typ=" & Chr(34) & "G" & Chr(34) & ">") + Len(If(JPK_Z_TNS, "<tns:", "<") & "SprzedazWiersz typ=" & Chr(34) & "G" & Chr(34) & ">")).Trim
+                        Dim Wiersz_G As String = If(JPK_Z_TNS, "<tns:", "<") & "SprzedazWiersz typ=" & Chr(34) & "G" & Chr(34) & ">"
+                        Dim Wiersz_G_poz As Integer = InStr(ReadNewText, Wiersz_G)
+                        If Wiersz_G_poz = 0 Then Exit While
+                        ReadNewText = Mid(ReadNewText, Wiersz_G_poz + Len(Wiersz_G)).Trim
                         If ReadNewText = "" Then
                             Exit While
                         End If

@@ -1,4 +1,4 @@
-' Stand-in for System.Data.OleDb with the Microsoft ACE OLE DB provider, as Wczytaj_XLS (Form1.8.vb)
+' Stand-in for System.Data.OleDb with the Microsoft ACE OLE DB provider, as Wczytaj_XLS (Form1.Wczytaj_XLS.vb)
 ' uses them to read the payments sheet: OleDbConnection, OleDbCommand and OleDbDataAdapter with only
 ' the members it calls. Compiled into the program only where it is not built on Windows; the sheet
 ' is read by ExcelDataReader (.xlsx and .xls).

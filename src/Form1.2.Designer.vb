@@ -1,4 +1,0 @@
-Partial Class Form1
-    Inherits JK_Bibliotekax_4.Form_Pusta
-
-End Class

@@ -78,9 +78,9 @@ Namespace JK_Bibliotekax_4
             Controls.Add(ikona)
             Controls.Add(Label_Tekst)
 
-            Dim tekst As Size = Label_Tekst.GetPreferredSize(New Size(480, 0))
-            Dim szerokosc As Integer = Math.Max(64 + tekst.Width + 16, pPrzyciski.Count * 96 + 24)
-            Dim wysokosc As Integer = 16 + Math.Max(32, tekst.Height) + 56
+            Dim rozmiar_Tekstu As Size = Label_Tekst.GetPreferredSize(New Size(480, 0))
+            Dim szerokosc As Integer = Math.Max(64 + rozmiar_Tekstu.Width + 16, pPrzyciski.Count * 96 + 24)
+            Dim wysokosc As Integer = 16 + Math.Max(32, rozmiar_Tekstu.Height) + 56
             ClientSize = New Size(szerokosc, wysokosc)
 
             ' Buttons from the right edge, in their order.

@@ -195,12 +195,10 @@ Partial Public Class Form1
                                     Dim Typ_kodowania As String = JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Typ kodowania adresu", False).ToString.Trim
 
                                     For Each pojedyncza In Zawartosc_aktualnej_
-                                        Dim paa = pojedyncza
                                         Try
                                             My.Application.DoEvents()
 
                                             If InStr(pojedyncza, ">") > 0 Then
-                                                Dim Liczba_ost = Mid(pojedyncza, 1, InStr(pojedyncza, ">")).Trim
                                                 Dim Tag_ost As String = Mid(pojedyncza, 1, InStr(pojedyncza, ">")).Trim
                                                 ' The tag includes ">", so a tag with attributes, or
                                                 ' a closing tag on its own line, does not match a
@@ -267,61 +265,61 @@ Partial Public Class Form1
                                                                 ' 1".
                                                                 Case "0"
                                                                     If InStr(Adres_tmp, ",") = 0 Then
-                                                                        Dim rok As String = Mid(Adres_tmp, 1, 6).Trim
-                                                                        Faktura(3) = rok
-                                                                        rok = Mid(Adres_tmp.Trim, 7).Trim
-                                                                        rok = Mid(rok, 1, InStr(rok.Trim, " ")).Trim
-                                                                        Faktura(4) = rok
-                                                                        Dim rok_ As String = rok
-                                                                        rok = Mid(Adres_tmp, InStr(Adres_tmp, rok_) + rok_.Length).Trim
-                                                                        Faktura(5) = rok
+                                                                        Dim czesc_adresu As String = Mid(Adres_tmp, 1, 6).Trim
+                                                                        Faktura(3) = czesc_adresu
+                                                                        czesc_adresu = Mid(Adres_tmp.Trim, 7).Trim
+                                                                        czesc_adresu = Mid(czesc_adresu, 1, InStr(czesc_adresu.Trim, " ")).Trim
+                                                                        Faktura(4) = czesc_adresu
+                                                                        Dim miasto As String = czesc_adresu
+                                                                        czesc_adresu = Mid(Adres_tmp, InStr(Adres_tmp, miasto) + miasto.Length).Trim
+                                                                        Faktura(5) = czesc_adresu
                                                                     Else
                                                                         ' With a comma only the first comma counts.
                                                                         ' "Kwiatowa 1, 00-001 Warszawa" gives (3)="00-001",
                                                                         ' (4)="Warszawa", (5)="Kwiatowa 1".
-                                                                        Dim rok As String = Mid(Adres_tmp, InStr(Adres_tmp, ",") + 1).Trim
-                                                                        rok = Mid(rok, 1, InStr(rok, " ")).Trim
-                                                                        Faktura(3) = rok
-                                                                        rok = Mid(Adres_tmp, InStr(Adres_tmp, ",") + 1).Trim
-                                                                        rok = Mid(rok, InStr(rok, " ")).Trim
-                                                                        Faktura(4) = rok
-                                                                        rok = Mid(Adres_tmp, 1, InStr(Adres_tmp, ",") - 1).Trim
-                                                                        Faktura(5) = rok
+                                                                        Dim czesc_adresu As String = Mid(Adres_tmp, InStr(Adres_tmp, ",") + 1).Trim
+                                                                        czesc_adresu = Mid(czesc_adresu, 1, InStr(czesc_adresu, " ")).Trim
+                                                                        Faktura(3) = czesc_adresu
+                                                                        czesc_adresu = Mid(Adres_tmp, InStr(Adres_tmp, ",") + 1).Trim
+                                                                        czesc_adresu = Mid(czesc_adresu, InStr(czesc_adresu, " ")).Trim
+                                                                        Faktura(4) = czesc_adresu
+                                                                        czesc_adresu = Mid(Adres_tmp, 1, InStr(Adres_tmp, ",") - 1).Trim
+                                                                        Faktura(5) = czesc_adresu
                                                                     End If
                                                                 Case "1"
                                                                     If InStr(Adres_tmp, "^") = 0 Then
                                                                         If InStr(Adres_tmp, ",") = 0 Then
-                                                                            Dim rok As String = Mid(Adres_tmp, 1, 6).Trim
-                                                                            Faktura(3) = rok
-                                                                            rok = Mid(Adres_tmp.Trim, 7).Trim
-                                                                            rok = Mid(rok, 1, InStr(rok.Trim, " ")).Trim
-                                                                            Faktura(4) = rok
-                                                                            Dim rok_ As String = rok
-                                                                            rok = Mid(Adres_tmp, InStr(Adres_tmp, rok_) + rok_.Length).Trim
-                                                                            Faktura(5) = rok
+                                                                            Dim czesc_adresu As String = Mid(Adres_tmp, 1, 6).Trim
+                                                                            Faktura(3) = czesc_adresu
+                                                                            czesc_adresu = Mid(Adres_tmp.Trim, 7).Trim
+                                                                            czesc_adresu = Mid(czesc_adresu, 1, InStr(czesc_adresu.Trim, " ")).Trim
+                                                                            Faktura(4) = czesc_adresu
+                                                                            Dim miasto As String = czesc_adresu
+                                                                            czesc_adresu = Mid(Adres_tmp, InStr(Adres_tmp, miasto) + miasto.Length).Trim
+                                                                            Faktura(5) = czesc_adresu
                                                                         Else
                                                                             ' "Warszawa, Kwiatowa 1" gives (4)="Warszawa",
                                                                             ' (5)="Kwiatowa 1", and (3) stays empty.
-                                                                            Dim rok As String = Mid(Adres_tmp, 1, InStr(Adres_tmp, ",") - 1).Trim
-                                                                            Faktura(4) = rok
-                                                                            rok = Mid(Adres_tmp, InStr(Adres_tmp, ",") + 1).Trim
-                                                                            Faktura(5) = rok
+                                                                            Dim czesc_adresu As String = Mid(Adres_tmp, 1, InStr(Adres_tmp, ",") - 1).Trim
+                                                                            Faktura(4) = czesc_adresu
+                                                                            czesc_adresu = Mid(Adres_tmp, InStr(Adres_tmp, ",") + 1).Trim
+                                                                            Faktura(5) = czesc_adresu
                                                                             Faktura(3) = ""
                                                                         End If
                                                                     Else
                                                                         'kraj^nr^kod^miejscowosc <-- pojedynczy adres
-                                                                        Dim rok As String = Mid(Adres_tmp, 1, InStr(Adres_tmp, "^") - 1).Trim
+                                                                        Dim czesc_adresu As String = Mid(Adres_tmp, 1, InStr(Adres_tmp, "^") - 1).Trim
                                                                         ' Only the first, second and last "^" parts are
                                                                         ' used. "A^B^C^D" gives (5)="A", (3)="B", (4)="D",
                                                                         ' and the third part is dropped. With a single "^",
                                                                         ' Mid gets length -1 and the catch below keeps the
                                                                         ' whole address in (24).
-                                                                        Faktura(5) = rok
-                                                                        rok = Mid(Adres_tmp, InStr(Adres_tmp.Trim, "^") + 1).Trim
-                                                                        rok = Mid(rok, 1, InStr(rok.Trim, "^") - 1).Trim
-                                                                        Faktura(3) = rok
-                                                                        rok = Mid(Adres_tmp, InStrRev(Adres_tmp, "^") + 1).Trim
-                                                                        Faktura(4) = rok
+                                                                        Faktura(5) = czesc_adresu
+                                                                        czesc_adresu = Mid(Adres_tmp, InStr(Adres_tmp.Trim, "^") + 1).Trim
+                                                                        czesc_adresu = Mid(czesc_adresu, 1, InStr(czesc_adresu.Trim, "^") - 1).Trim
+                                                                        Faktura(3) = czesc_adresu
+                                                                        czesc_adresu = Mid(Adres_tmp, InStrRev(Adres_tmp, "^") + 1).Trim
+                                                                        Faktura(4) = czesc_adresu
                                                                     End If
                                                                 Case "-1"
                                                                     'wszystko do ul w P_3B ?
@@ -411,8 +409,6 @@ Partial Public Class Form1
                                                         Faktura(32) = pojedyncza.Replace(przedrostek & "DataWyslaniaKSEF>", "").Replace(przyrostek & "DataWyslaniaKSEF>", "").Trim
                                                         JK_Bibliotekax_4.Module_JK_Funkcje.oo()
                                                     Case Else
-                                                        Dim qwe = Mid(pojedyncza, 1, InStr(pojedyncza, ">")).Trim
-                                                        Call JK_Bibliotekax_4.Module_JK_Funkcje.oo()
                                                         Call JK_Bibliotekax_4.Module_JK_Funkcje.oo()
                                                 End Select
 
@@ -478,21 +474,21 @@ Partial Public Class Form1
 
                             Dim Faktura_Wiersz_() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(Faktura_Wiersz, przyrostek & "FakturaWiersz>", StringSplitOptions.None)
 
-                            Dim koniec As Integer
-                            Dim koniec_rok As String
+                            Dim poz_P_2B As Integer
+                            Dim nr_faktury As String
                             For Each Pojedyncza_Faktura_Wiersz In Faktura_Wiersz_
                                 ' Items without P_2B are skipped. An item is attached only to the
                                 ' first invoice whose P_2A equals its P_2B.
-                                koniec = InStr(Pojedyncza_Faktura_Wiersz, przedrostek & "P_2B>")
-                                If koniec > 0 Then
-                                    koniec_rok = Mid(Pojedyncza_Faktura_Wiersz, InStr(Pojedyncza_Faktura_Wiersz, przedrostek & "P_2B>") + Len(przedrostek & "P_2B>"))
-                                    koniec_rok = Mid(koniec_rok, 1, InStr(koniec_rok, przyrostek & "P_2B>") - 1)
+                                poz_P_2B = InStr(Pojedyncza_Faktura_Wiersz, przedrostek & "P_2B>")
+                                If poz_P_2B > 0 Then
+                                    nr_faktury = Mid(Pojedyncza_Faktura_Wiersz, InStr(Pojedyncza_Faktura_Wiersz, przedrostek & "P_2B>") + Len(przedrostek & "P_2B>"))
+                                    nr_faktury = Mid(nr_faktury, 1, InStr(nr_faktury, przyrostek & "P_2B>") - 1)
 
                                     For Each Faktura In tbl_Faktury_FA
                                         ' Fak refers to the same array stored in tbl_Faktury_FA,
                                         ' so appending here updates the listed invoice.
                                         Dim Fak() As String = Faktura
-                                        If Fak(1) = koniec_rok Then
+                                        If Fak(1) = nr_faktury Then
                                             ' The text after "</P_2B>" is appended with "^" as a
                                             ' terminator. Two items for one invoice give
                                             ' "item1^item2^".

@@ -28,32 +28,26 @@ Partial Public Class Form1
         Me.OpenFileDialog1.ShowDialog()
         Me.Refresh()
 
-        Dim waluta_rejestrowa As String = "PLN"
-
         Me.tbl_Faktury_FA = New ArrayList
 
         _DokumentyVAT = New JK_Struktury.Dokumenty_VAT_Class
-
-        Dim _Dane_wczytywane_tylko_Dla_PLN_bez_przeliczeń_walutowych As Boolean = False
-
-        Dim _Pole_P15_zawiera_kwotę_sprzedaży_VAT_Marża As Boolean = JK_Rejestry.Rejestr_Odczytaj("Pole P_15 zawiera kwotę sprzedaży VAT Marża", False).ToString.Trim.ToUpper = "TAK"
 
         If OpenFileDialog1.FileName <> "*.xml" Then
 
             Call JK_Bibliotekax_4.module_jk_progres.JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
 
-            Dim str As String = ""
+            Dim Zawartosc_pliku As String = ""
 
             Try
-                Dim kod As System.Text.Encoding = System.Text.Encoding.GetEncoding(JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Kodowanie znaków <Windows-1250/UTF-8>", False))
+                Dim kodowanie As System.Text.Encoding = System.Text.Encoding.GetEncoding(JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Kodowanie znaków <Windows-1250/UTF-8>", False))
 
                 ' The last argument lets a byte order mark in the file override the encoding read
                 ' from the registry, so a UTF-8 file with a BOM is read correctly even when
                 ' Windows-1250 is configured.
-                Dim strm As StreamReader = New StreamReader(OpenFileDialog1.FileName, kod, True)
+                Dim Plik_tekst As StreamReader = New StreamReader(OpenFileDialog1.FileName, kodowanie, True)
 
-                str = strm.ReadToEnd
-                strm.Close()
+                Zawartosc_pliku = Plik_tekst.ReadToEnd
+                Plik_tekst.Close()
 
                 Try
 
@@ -61,16 +55,16 @@ Partial Public Class Form1
                     Dim separator As String = IIf(JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Separator <1 - CRLF / 2 - LF>", False).ToString.Trim = "1", vbCrLf, vbLf)
 
                     If kasuj_przedrostki = True Then
-                        str = str.Replace("<tns:", "<").Replace("</tns:", "</").Replace("<TNS:", "<").Replace("</TNS:", "</")
-                        str = str.Replace("<etd:", "<").Replace("</etd:", "</").Replace("<ETD:", "<").Replace("</ETD:", "</")
-                        str = str.Replace("<nsvat:", "<").Replace("</nsvat:", "</").Replace("<NSVAT:", "<").Replace("</NSVAT:", "</")
-                        str = str.Replace("<q1:", "<").Replace("</q1:", "</").Replace("<Q1:", "<").Replace("</Q1:", "</")
-                        str = str.Replace("<ns:", "<").Replace("</ns:", "</").Replace("<NS:", "<").Replace("</NS:", "</")
+                        Zawartosc_pliku = Zawartosc_pliku.Replace("<tns:", "<").Replace("</tns:", "</").Replace("<TNS:", "<").Replace("</TNS:", "</")
+                        Zawartosc_pliku = Zawartosc_pliku.Replace("<etd:", "<").Replace("</etd:", "</").Replace("<ETD:", "<").Replace("</ETD:", "</")
+                        Zawartosc_pliku = Zawartosc_pliku.Replace("<nsvat:", "<").Replace("</nsvat:", "</").Replace("<NSVAT:", "<").Replace("</NSVAT:", "</")
+                        Zawartosc_pliku = Zawartosc_pliku.Replace("<q1:", "<").Replace("</q1:", "</").Replace("<Q1:", "<").Replace("</Q1:", "</")
+                        Zawartosc_pliku = Zawartosc_pliku.Replace("<ns:", "<").Replace("</ns:", "</").Replace("<NS:", "<").Replace("</NS:", "</")
                         If przedrostek <> "<" Then
-                            str = str.Replace(przedrostek, "<")
+                            Zawartosc_pliku = Zawartosc_pliku.Replace(przedrostek, "<")
                         End If
                         If przyrostek <> "<" Then
-                            str = str.Replace(przyrostek, "</")
+                            Zawartosc_pliku = Zawartosc_pliku.Replace(przyrostek, "</")
                         End If
                         przedrostek = "<"
                         przyrostek = "</"
@@ -78,14 +72,14 @@ Partial Public Class Form1
 
                     ' Only this exact spelling of the attribute is rewritten. Any other form of
                     ' the typ attribute stays in the text.
-                    str = str.Replace("<Faktura typ=""G"">", "<Faktura>")
+                    Zawartosc_pliku = Zawartosc_pliku.Replace("<Faktura typ=""G"">", "<Faktura>")
 
                     Dim ile_kolejna As Integer = 0
 
                     Dim Faktury_VATdoc As New System.Xml.XmlDocument
-                    Faktury_VATdoc.LoadXml(str)
+                    Faktury_VATdoc.LoadXml(Zawartosc_pliku)
 
-                    Dim p As Integer = 0
+                    Dim Pierwszy_wiersz As Integer = 0
 
                     Try
                         Dim listaFAktur As System.Xml.XmlNodeList = Faktury_VATdoc.SelectNodes("JPK/Faktura") 'tns:JPK/tns:Faktura
@@ -121,7 +115,7 @@ Partial Public Class Form1
                         Dim _Pozycja_Dokumentu As New JK_Struktury.Dokument_VAT_Class.Pozycja
                         Dim _Stawka_VAT As String
 
-                        Dim _Teskt_rozbijany As String() = JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Dodatkowy tekst w numerze dokumentu aktywujący wyszukanie pozycji po fragmencie numeru. Opcja wymaga szegółowego sprawdzenia pozycji dokumentów zawierających ten tekst! (słowa rozdzielone znakiem ^)", False).ToString.Trim.ToUpper.Split("^")
+                        Dim _Tekst_rozbijany As String() = JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Dodatkowy tekst w numerze dokumentu aktywujący wyszukanie pozycji po fragmencie numeru. Opcja wymaga szegółowego sprawdzenia pozycji dokumentów zawierających ten tekst! (słowa rozdzielone znakiem ^)", False).ToString.Trim.ToUpper.Split("^")
 
                         For Each El_FAktury As System.Xml.XmlElement In listaFAktur
 
@@ -131,13 +125,13 @@ Partial Public Class Form1
 
                             _Dokument_VAT = Nothing
 
-                            Dim xx As Object = El_FAktury.GetElementsByTagName("KodWaluty")
+                            Dim Pole_XML As Object = El_FAktury.GetElementsByTagName("KodWaluty")
 
-                            If Not IsNothing(xx) Then
-                                If xx.Count > 0 Then
+                            If Not IsNothing(Pole_XML) Then
+                                If Pole_XML.Count > 0 Then
                                     ' When there is no KodWaluty element, the invoice is taken as
                                     ' PLN.
-                                    _Dokument_VAT.Waluta = xx(0).InnerText
+                                    _Dokument_VAT.Waluta = Pole_XML(0).InnerText
                                 Else
                                     _Dokument_VAT.Waluta = "PLN"
                                 End If
@@ -159,11 +153,11 @@ Partial Public Class Form1
                             End Try
 
                             Try
-                                xx = El_FAktury.GetElementsByTagName("KodDokumentuKSEF")
+                                Pole_XML = El_FAktury.GetElementsByTagName("KodDokumentuKSEF")
 
-                                If Not IsNothing(xx) Then
-                                    If xx.Count > 0 Then
-                                        _Dokument_VAT.Numer_KSeF = xx(0).InnerText
+                                If Not IsNothing(Pole_XML) Then
+                                    If Pole_XML.Count > 0 Then
+                                        _Dokument_VAT.Numer_KSeF = Pole_XML(0).InnerText
                                     End If
                                 End If
                             Catch ex As Exception
@@ -171,15 +165,15 @@ Partial Public Class Form1
                             End Try
 
                             Try
-                                xx = El_FAktury.GetElementsByTagName("DataWyslaniaKSEF")
+                                Pole_XML = El_FAktury.GetElementsByTagName("DataWyslaniaKSEF")
 
-                                If Not IsNothing(xx) Then
-                                    If xx.Count > 0 Then
+                                If Not IsNothing(Pole_XML) Then
+                                    If Pole_XML.Count > 0 Then
                                         ' 0001-01-01 is treated as "no send date", the same as an
                                         ' empty value.
-                                        If xx(0).InnerText <> "0001-01-01" Then
-                                            If xx(0).InnerText <> "" Then
-                                                _Dokument_VAT.Data_Repozytorium = CDate(xx(0).InnerText)
+                                        If Pole_XML(0).InnerText <> "0001-01-01" Then
+                                            If Pole_XML(0).InnerText <> "" Then
+                                                _Dokument_VAT.Data_Repozytorium = CDate(Pole_XML(0).InnerText)
                                             End If
                                         End If
                                     End If
@@ -188,29 +182,29 @@ Partial Public Class Form1
                                 JK_Bibliotekax_4.Module_JK_Funkcje.oo()
                             End Try
 
-                            xx = El_FAktury.GetElementsByTagName("P_5B")
+                            Pole_XML = El_FAktury.GetElementsByTagName("P_5B")
 
-                            If Not IsNothing(xx) Then
-                                If xx.Count > 0 Then
+                            If Not IsNothing(Pole_XML) Then
+                                If Pole_XML.Count > 0 Then
                                     ' BRAK in P_5B means the buyer has no tax number, so no number
                                     ' or country prefix is stored.
-                                    If xx(0).InnerText.ToString.Trim.ToUpper <> "BRAK" Then
-                                        _Dokument_VAT.Podmiot.NIP_rozbij_na_NIP_i_kraj(xx(0).InnerText)
+                                    If Pole_XML(0).InnerText.ToString.Trim.ToUpper <> "BRAK" Then
+                                        _Dokument_VAT.Podmiot.NIP_rozbij_na_NIP_i_kraj(Pole_XML(0).InnerText)
                                         Call JK_Bibliotekax_4.Module_JK_Funkcje.oo()
                                     End If
                                 End If
                             End If
 
-                            xx = El_FAktury.GetElementsByTagName("P_5A")
+                            Pole_XML = El_FAktury.GetElementsByTagName("P_5A")
 
-                            If Not IsNothing(xx) Then
-                                If xx.Count > 0 Then
+                            If Not IsNothing(Pole_XML) Then
+                                If Pole_XML.Count > 0 Then
                                     ' P_5A fills the tax-number country only when P_5B gave none.
                                     ' PL is stored as empty, so domestic buyers carry no country
                                     ' prefix.
                                     If IsNothing(_Dokument_VAT.Podmiot.Nip_Kraj) OrElse _Dokument_VAT.Podmiot.Nip_Kraj.Trim = "" Then
-                                        If xx(0).InnerText.ToString.Trim <> "PL" Then
-                                            _Dokument_VAT.Podmiot.Nip_Kraj = xx(0).InnerText
+                                        If Pole_XML(0).InnerText.ToString.Trim <> "PL" Then
+                                            _Dokument_VAT.Podmiot.Nip_Kraj = Pole_XML(0).InnerText
                                         Else
                                             _Dokument_VAT.Podmiot.Nip_Kraj = ""
                                         End If
@@ -219,11 +213,11 @@ Partial Public Class Form1
                                 End If
                             End If
 
-                            ' xx still holds the P_5A list here. Kraj_ISO takes its value even
+                            ' Pole_XML still holds the P_5A list here. Kraj_ISO takes its value even
                             ' when it is PL.
-                            If Not IsNothing(xx) Then
-                                If xx.Count > 0 Then
-                                    _Dokument_VAT.Podmiot.Adres.Kraj_ISO = xx(0).InnerText
+                            If Not IsNothing(Pole_XML) Then
+                                If Pole_XML.Count > 0 Then
+                                    _Dokument_VAT.Podmiot.Adres.Kraj_ISO = Pole_XML(0).InnerText
                                 Else
                                 End If
                             End If
@@ -233,9 +227,9 @@ Partial Public Class Form1
                                     _Dokument_VAT.Podmiot.Adres.Kraj = "Polska"
                                 Else
 
-                                    xx = El_FAktury.GetElementsByTagName("P_3B")(0).InnerText
+                                    Pole_XML = El_FAktury.GetElementsByTagName("P_3B")(0).InnerText
 
-                                    Dim Adres As String() = xx.Split(",")
+                                    Dim Adres As String() = Pole_XML.Split(",")
 
                                     ' With exactly three comma parts the layout is read as street,
                                     ' postcode and city, country. Example: "ul. Długa 5, 00-950
@@ -287,7 +281,7 @@ Partial Public Class Form1
                                                         _Dokument_VAT.Podmiot.Adres.KodPocztowy = Adres(1)
                                                         _Dokument_VAT.Podmiot.Adres.Miasto = Adres(0)
                                                     Catch ex2 As Exception
-                                                        _Dokument_VAT.Podmiot.Adres.Ulica = xx
+                                                        _Dokument_VAT.Podmiot.Adres.Ulica = Pole_XML
                                                     End Try
                                                 End Try
                                             Else
@@ -301,7 +295,7 @@ Partial Public Class Form1
                                         End If
 
                                     Else
-                                        _Dokument_VAT.Podmiot.Adres.Ulica = xx
+                                        _Dokument_VAT.Podmiot.Adres.Ulica = Pole_XML
                                     End If
                                 End If
                             Catch ex As Exception
@@ -324,23 +318,23 @@ Partial Public Class Form1
 
                             Call JK_Bibliotekax_4.Module_JK_Funkcje.oo()
 
-                            xx = El_FAktury.GetElementsByTagName("NrFaKorygowanej")
+                            Pole_XML = El_FAktury.GetElementsByTagName("NrFaKorygowanej")
 
-                            If Not IsNothing(xx) Then
-                                If xx.Count > 0 Then
+                            If Not IsNothing(Pole_XML) Then
+                                If Pole_XML.Count > 0 Then
                                     ' A non-empty NrFaKorygowanej or a RodzajFaktury of KOREKTA
                                     ' marks the invoice as a correction. Either one is enough.
-                                    If xx(0).InnerText.Trim <> "" Then
+                                    If Pole_XML(0).InnerText.Trim <> "" Then
                                         _Dokument_VAT.Korekta = JK_Bibliotekax_4.JK_Struktury._Tak_Nie.TAK
                                     End If
                                 End If
                             End If
 
-                            xx = El_FAktury.GetElementsByTagName("RodzajFaktury")
+                            Pole_XML = El_FAktury.GetElementsByTagName("RodzajFaktury")
 
-                            If Not IsNothing(xx) Then
-                                If xx.Count > 0 Then
-                                    If xx(0).InnerText.Trim = "KOREKTA" Then
+                            If Not IsNothing(Pole_XML) Then
+                                If Pole_XML.Count > 0 Then
+                                    If Pole_XML(0).InnerText.Trim = "KOREKTA" Then
                                         _Dokument_VAT.Korekta = JK_Bibliotekax_4.JK_Struktury._Tak_Nie.TAK
                                     End If
                                 End If
@@ -349,11 +343,11 @@ Partial Public Class Form1
 
                             _Dokument_VAT.DataWystawienia = CDate(El_FAktury.GetElementsByTagName("P_1")(0).InnerText)
 
-                            xx = El_FAktury.GetElementsByTagName("P_6")
+                            Pole_XML = El_FAktury.GetElementsByTagName("P_6")
 
-                            If Not IsNothing(xx) Then
-                                If xx.Count > 0 Then
-                                    _Dokument_VAT.DataOperacji = CDate(xx(0).InnerText)
+                            If Not IsNothing(Pole_XML) Then
+                                If Pole_XML.Count > 0 Then
+                                    _Dokument_VAT.DataOperacji = CDate(Pole_XML(0).InnerText)
                                 Else
                                     ' When P_6 is missing, the operation date is the issue date.
                                     _Dokument_VAT.DataOperacji = _Dokument_VAT.DataWystawienia
@@ -362,19 +356,19 @@ Partial Public Class Form1
                                 _Dokument_VAT.DataOperacji = _Dokument_VAT.DataWystawienia
                             End If
 
-                            xx = El_FAktury.GetElementsByTagName("ZSI_TerminPlatnosci")
+                            Pole_XML = El_FAktury.GetElementsByTagName("ZSI_TerminPlatnosci")
 
-                            If Not IsNothing(xx) Then
-                                If xx.Count > 0 Then
-                                    _Dokument_VAT.Termin = CDate(xx(0).InnerText)
+                            If Not IsNothing(Pole_XML) Then
+                                If Pole_XML.Count > 0 Then
+                                    _Dokument_VAT.Termin = CDate(Pole_XML(0).InnerText)
                                 End If
                             End If
 
-                            xx = El_FAktury.GetElementsByTagName("ZSI_IdKlient")
+                            Pole_XML = El_FAktury.GetElementsByTagName("ZSI_IdKlient")
 
-                            If Not IsNothing(xx) Then
-                                If xx.Count > 0 Then
-                                    _Dokument_VAT.Podmiot.Kod = xx(0).InnerText
+                            If Not IsNothing(Pole_XML) Then
+                                If Pole_XML.Count > 0 Then
+                                    _Dokument_VAT.Podmiot.Kod = Pole_XML(0).InnerText
                                 End If
                             End If
 
@@ -382,12 +376,12 @@ Partial Public Class Form1
 
                             Dim Nr_dokumentu_upper As String = _Dokument_VAT.NrDokumentu.ToUpper
 
-                            ' Rows are read in file order from index p, so they must be grouped by
+                            ' Rows are read in file order from index Pierwszy_wiersz, so they must be grouped by
                             ' document number and appear in the same order as the invoices. Once a
                             ' row has matched, the first row with a different number ends the
                             ' scan. An invoice with no rows makes the scan run to the end of the
                             ' list.
-                            For i As Integer = p To listaPozycji.Count - 1
+                            For i As Integer = Pierwszy_wiersz To listaPozycji.Count - 1
 
                                 Try
                                     El_pozycje = listaPozycji.Item(i)
@@ -405,7 +399,7 @@ Partial Public Class Form1
                                             ' and also contains the row number. Example: invoice
                                             ' FV/1/KOR with the word KOR takes rows numbered FV/1.
                                             ' An empty word matches nothing.
-                                            wrzuć_dane = _Teskt_rozbijany.Any(Function(tekst) tekst <> "" AndAlso InStr(Nr_dokumentu_upper, tekst, CompareMethod.Binary) > 0) AndAlso InStr(Nr_dokumentu_upper, Akt_Nr_dokumentu, CompareMethod.Binary) > 0
+                                            wrzuć_dane = _Tekst_rozbijany.Any(Function(tekst) tekst <> "" AndAlso InStr(Nr_dokumentu_upper, tekst, CompareMethod.Binary) > 0) AndAlso InStr(Nr_dokumentu_upper, Akt_Nr_dokumentu, CompareMethod.Binary) > 0
                                         Else
                                             wrzuć_dane = True
                                         End If
@@ -414,30 +408,30 @@ Partial Public Class Form1
 
                                             Nowy_Nr_dokumentu = Akt_Nr_dokumentu
 
-                                            ' p is set to the last matched row, not the next one.
+                                            ' Pierwszy_wiersz is set to the last matched row, not the next one.
                                             ' That row is checked again for the next invoice and
                                             ' is skipped there unless the numbers match.
-                                            p = i
+                                            Pierwszy_wiersz = i
 
                                             _Pozycja_Dokumentu = Nothing
 
                                             _Stawka_VAT = 0
 
-                                            xx = El_pozycje.GetElementsByTagName("P_12")
+                                            Pole_XML = El_pozycje.GetElementsByTagName("P_12")
 
-                                            If Not IsNothing(xx) Then
-                                                If xx.Count > 0 Then
-                                                    _Stawka_VAT = xx(0).InnerText
+                                            If Not IsNothing(Pole_XML) Then
+                                                If Pole_XML.Count > 0 Then
+                                                    _Stawka_VAT = Pole_XML(0).InnerText
                                                 End If
                                             End If
 
                                             ' P_12_XII overrides P_12 when both are present. With
                                             ' neither present, the rate is "0".
-                                            xx = El_pozycje.GetElementsByTagName("P_12_XII")
+                                            Pole_XML = El_pozycje.GetElementsByTagName("P_12_XII")
 
-                                            If Not IsNothing(xx) Then
-                                                If xx.Count > 0 Then
-                                                    _Stawka_VAT = xx(0).InnerText
+                                            If Not IsNothing(Pole_XML) Then
+                                                If Pole_XML.Count > 0 Then
+                                                    _Stawka_VAT = Pole_XML(0).InnerText
                                                 End If
                                             End If
 
@@ -460,19 +454,19 @@ Partial Public Class Form1
                                                     _Pozycja_Dokumentu.StawkaVAT_Flaga = JK_Bibliotekax_4.JK_Struktury.StawkaVAT_Flaga_Enum.Stawka_OpodatkowaniaVAT
                                             End Select
 
-                                            xx = El_pozycje.GetElementsByTagName("P_11")
+                                            Pole_XML = El_pozycje.GetElementsByTagName("P_11")
 
-                                            If Not IsNothing(xx) Then
-                                                If xx.Count > 0 Then
-                                                    _Pozycja_Dokumentu.Netto_Wal = CDbl(xx(0).InnerText.Replace(".", ","))
+                                            If Not IsNothing(Pole_XML) Then
+                                                If Pole_XML.Count > 0 Then
+                                                    _Pozycja_Dokumentu.Netto_Wal = CDbl(Pole_XML(0).InnerText.Replace(".", ","))
                                                 End If
                                             End If
 
-                                            xx = El_pozycje.GetElementsByTagName("P_11A")
+                                            Pole_XML = El_pozycje.GetElementsByTagName("P_11A")
 
-                                            If Not IsNothing(xx) Then
-                                                If xx.Count > 0 Then
-                                                    _Pozycja_Dokumentu.Brutto_Wal = CDbl(xx(0).InnerText.Replace(".", ","))
+                                            If Not IsNothing(Pole_XML) Then
+                                                If Pole_XML.Count > 0 Then
+                                                    _Pozycja_Dokumentu.Brutto_Wal = CDbl(Pole_XML(0).InnerText.Replace(".", ","))
                                                 End If
                                             End If
 
@@ -500,7 +494,7 @@ Partial Public Class Form1
 
                                         End If
                                     End If
-                                Catch ex11 As Exception
+                                Catch ex As Exception
                                     ' A row that throws, for example one missing P_2B or with a
                                     ' non-numeric amount, is skipped. The rest of the invoice is
                                     ' still read.
@@ -525,41 +519,41 @@ Partial Public Class Form1
 
                     JK_Bibliotekax_4.Module_JK_Funkcje.oo()
 
-                    Dim cd As String = Mid(str, InStr(str, przedrostek & "FakturaWiersz>") + Len(przedrostek & "FakturaWiersz>"))
+                    Dim Faktura_Wiersz As String = Mid(Zawartosc_pliku, InStr(Zawartosc_pliku, przedrostek & "FakturaWiersz>") + Len(przedrostek & "FakturaWiersz>"))
 
-                    cd = Mid(cd, 1, InStr(cd, przyrostek & "FakturaWierszCtrl>") - 1).Trim
+                    Faktura_Wiersz = Mid(Faktura_Wiersz, 1, InStr(Faktura_Wiersz, przyrostek & "FakturaWierszCtrl>") - 1).Trim
 
-                    cd = cd.Replace("<FakturaWiersz>", "")
+                    Faktura_Wiersz = Faktura_Wiersz.Replace("<FakturaWiersz>", "")
 
-                    Dim tabelka() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(cd, "</FakturaWiersz>", StringSplitOptions.None)
+                    Dim Faktura_Wiersz_() As String = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Split(Faktura_Wiersz, "</FakturaWiersz>", StringSplitOptions.None)
 
-                    Dim dilx As Integer
-                    Dim cd_nr_doc As String
-                    Dim xxx As String
+                    Dim poz_P_2B As Integer
+                    Dim nr_faktury As String
+                    Dim Wiersz_tekst As String
 
-                    For Each xxx In tabelka
-                        dilx = InStr(xxx, "<P_2B>")
+                    For Each Wiersz_tekst In Faktura_Wiersz_
+                        poz_P_2B = InStr(Wiersz_tekst, "<P_2B>")
 
-                        If dilx > 0 Then
-                            cd_nr_doc = Mid(xxx, InStr(xxx, "<P_2B>") + Len("<P_2B>"))
-                            cd_nr_doc = Mid(cd_nr_doc, 1, InStr(cd_nr_doc, "</P_2B>") - 1)
+                        If poz_P_2B > 0 Then
+                            nr_faktury = Mid(Wiersz_tekst, InStr(Wiersz_tekst, "<P_2B>") + Len("<P_2B>"))
+                            nr_faktury = Mid(nr_faktury, 1, InStr(nr_faktury, "</P_2B>") - 1)
 
-                            For zz As Integer = 0 To If(_DokumentyVAT.Dokumenty_VAT, New JK_Struktury.Dokument_VAT_Class() {}).Length - 1
+                            For nr_dok As Integer = 0 To If(_DokumentyVAT.Dokumenty_VAT, New JK_Struktury.Dokument_VAT_Class() {}).Length - 1
 
-                                Dim _Dokument_VAT As JK_Struktury.Dokument_VAT_Class = _DokumentyVAT.Dokumenty_VAT(zz)
+                                Dim _Dokument_VAT As JK_Struktury.Dokument_VAT_Class = _DokumentyVAT.Dokumenty_VAT(nr_dok)
 
-                                If _Dokument_VAT.NrDokumentu = cd_nr_doc Then
+                                If _Dokument_VAT.NrDokumentu = nr_faktury Then
 
                                     ' The row text after P_2B, ending in ^, is attached to the
                                     ' first document with that number.
-                                    _Dokument_VAT.KwotaDodatkowa_AddNew(New JK_Struktury.KwotyDodatkowe_Class.KwotaDodatkowa_Class With {.Dekretacja_Tekst = Mid(xxx, InStr(xxx, "</P_2B>") + Len("</P_2B>")).Trim & "^"})
+                                    _Dokument_VAT.KwotaDodatkowa_AddNew(New JK_Struktury.KwotyDodatkowe_Class.KwotaDodatkowa_Class With {.Dekretacja_Tekst = Mid(Wiersz_tekst, InStr(Wiersz_tekst, "</P_2B>") + Len("</P_2B>")).Trim & "^"})
 
-                                    _DokumentyVAT.Dokumenty_VAT(zz) = _Dokument_VAT
+                                    _DokumentyVAT.Dokumenty_VAT(nr_dok) = _Dokument_VAT
 
                                     Exit For
 
                                 End If
-                            Next zz
+                            Next nr_dok
                         End If
                     Next
 

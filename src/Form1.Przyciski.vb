@@ -96,13 +96,10 @@ Partial Public Class Form1
             Try
                 Dim ReadNewText As String
                 Dim newText As String
-                Dim encoding As System.Text.Encoding = System.Text.Encoding.GetEncoding("Windows-1250")
-                Dim ff As New StreamReader(Me.OpenFileDialog1.FileName)
+                Dim Plik_tekst As New StreamReader(Me.OpenFileDialog1.FileName)
                 Try
 
-                    ReadNewText = ff.ReadToEnd
-                    Dim Kod As String = Rejestr_Odczytaj("Typ kodowania adresu", False).ToString.Trim
-                    Dim Nazwa_Spolki As String = ""
+                    ReadNewText = Plik_tekst.ReadToEnd
                     ' The "tns:" prefix is detected once for the whole file. Every tag search
                     ' below then uses that prefix or none.
                     Dim JPK_Z_TNS As Boolean = InStr(ReadNewText, "<tns:") > 0
@@ -117,7 +114,6 @@ Partial Public Class Form1
                             _FakturaVAT.Add(Nothing)
                         Next
                         Dim tbl_RodzajeDokumentow As New ArrayList
-                        Dim tbl_Stawki As New ArrayList
                         loop_int += 1
                         JK_Progres.Label.Text = "Wczytywanie faktur: " & loop_int
 
@@ -155,7 +151,7 @@ Partial Public Class Form1
                                     Dim newTag As String = Mid(newText, 1, poz2 - 1).Trim
                                     Dim newValue As String = Mid(newText, poz2 + 1).Trim
 
-                                    Dim pozEnd As Object = InStr(newValue, If(JPK_Z_TNS, "</tns:", "</"))
+                                    Dim pozEnd As Integer = InStr(newValue, If(JPK_Z_TNS, "</tns:", "</"))
                                     ' Empty elements (closing tag immediately after the opening
                                     ' tag) are skipped.
                                     If pozEnd > 1 Then
@@ -201,9 +197,6 @@ Partial Public Class Form1
                                             Case "B_SPV_DOSTAWA" : If newValue.Trim <> "" Then tbl_RodzajeDokumentow.Add({1, "B_SPV_DOSTAWA"})
                                             Case "B_MPV_PROWIZJA" : If newValue.Trim <> "" Then tbl_RodzajeDokumentow.Add({1, "B_MPV_PROWIZJA"})
                                             Case "MPP" : If newValue.Trim <> "" Then tbl_RodzajeDokumentow.Add({1, "MPP"})
-                                            Case Else
-                                                Dim xx As Object = 0
-
                                         End Select
                                     End If
 
@@ -226,7 +219,7 @@ Partial Public Class Form1
                     End While
                     If Koniec Then
                         JK_Progres_Ukryj(JK_Progres)
-                        ff.Close()
+                        Plik_tekst.Close()
                         Exit Sub
                     End If
                     ' With 12 matched rows, the button reads "Otwórz plik JPK V7 XML, liczba
@@ -244,7 +237,7 @@ Partial Public Class Form1
                     Me.Button1.Text = "Otwórz plik JPK V7 XML"
                 End Try
 
-                ff.Close()
+                Plik_tekst.Close()
 
             Catch ex As Exception
                 JK_Progres_Ukryj(JK_Progres)

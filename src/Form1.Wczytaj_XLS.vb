@@ -29,20 +29,20 @@ Partial Public Class Form1
             Try
 
                 'Tworzę plik ini
-                Using SW As New FileStream(FileDialog.FileName.Replace(FileDialog.SafeFileName, "") & "schema.ini", FileMode.Create, FileAccess.Write)
-                    Using sr As New StreamWriter(SW)
-                        sr.WriteLine("[" & FileDialog.SafeFileName & "]")
-                        sr.WriteLine("Format=" & "CSVDelimited")
-                        sr.WriteLine("DecimalSymbol=.")
-                        sr.WriteLine("DateTimeFormat=yyyy-MMM-dd")
+                Using plik_ini As New FileStream(FileDialog.FileName.Replace(FileDialog.SafeFileName, "") & "schema.ini", FileMode.Create, FileAccess.Write)
+                    Using zapis_ini As New StreamWriter(plik_ini)
+                        zapis_ini.WriteLine("[" & FileDialog.SafeFileName & "]")
+                        zapis_ini.WriteLine("Format=" & "CSVDelimited")
+                        zapis_ini.WriteLine("DecimalSymbol=.")
+                        zapis_ini.WriteLine("DateTimeFormat=yyyy-MMM-dd")
                         For i = 0 To 50
-                            sr.WriteLine("Col" & i & "" & "=F" & i & " Text Width 100")
+                            zapis_ini.WriteLine("Col" & i & "" & "=F" & i & " Text Width 100")
                         Next
-                        sr.Close()
-                        sr.Dispose()
+                        zapis_ini.Close()
+                        zapis_ini.Dispose()
                     End Using
-                    SW.Close()
-                    SW.Dispose()
+                    plik_ini.Close()
+                    plik_ini.Dispose()
                 End Using
 
                 ' HDR=YES makes the first sheet row supply the column names that the settings
@@ -75,7 +75,7 @@ Partial Public Class Form1
                     Module_JK_Funkcje.oo()
                 End Try
 
-                Dim nazwa_pola_nr_dokumnetu As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem dokumentu").ToString().Trim().Replace(".", "#")
+                Dim nazwa_pola_nr_dokumentu As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z numerem dokumentu").ToString().Trim().Replace(".", "#")
                 Dim nazwa_pola_data_platnosci As String = JK_Rejestry.Rejestr_Odczytaj("Nazwa pola z terminem płatności").ToString().Trim()
                 ' The OLE DB provider returns header names with "." replaced by "#", so each
                 ' configured name has to be changed the same way to match the column.
@@ -95,7 +95,7 @@ Partial Public Class Form1
                 Button_Zapisz.Enabled = True
                 ' All rows are sorted by document number. CopyToDataTable throws when the sheet
                 ' has no data rows, and the outer Catch then reports that as an error.
-                _dt = _dt.Select("1=1", "[" & nazwa_pola_nr_dokumnetu & "] ASC").CopyToDataTable
+                _dt = _dt.Select("1=1", "[" & nazwa_pola_nr_dokumentu & "] ASC").CopyToDataTable
 
                 'Tworzę tablice z fakturami i płatnościami
                 tbl_FakturyPlatnosci = New ArrayList
@@ -114,11 +114,11 @@ Partial Public Class Form1
                     'Sprawdzam, czy są mapowania form płatności
                     czy_sa_mapowania = False
                     For Each mapowanie_form_platnosci In tbl_mapowania_form_platnosci
-                        Dim _tmp As String() = mapowanie_form_platnosci.Split("^")
+                        Dim para As String() = mapowanie_form_platnosci.Split("^")
                         ' The match ignores case and surrounding spaces, and the first matching
                         ' entry wins.
-                        If forma_platnosci.Trim.ToUpper = _tmp(0).Trim.ToUpper Then
-                            forma_platnosci = _tmp(1).Trim
+                        If forma_platnosci.Trim.ToUpper = para(0).Trim.ToUpper Then
+                            forma_platnosci = para(1).Trim
                             czy_sa_mapowania = True
                             Exit For
                         End If
@@ -158,7 +158,7 @@ Partial Public Class Form1
                     ' Each entry holds six items in a fixed order: document number ("" for an empty
                     ' cell), due date as yyyy-MM-dd text, mapped payment method, category, category
                     ' description and KSeF number. Code that reads the list depends on this order.
-                    tbl_FakturyPlatnosci.Add(New Object() {row(nazwa_pola_nr_dokumnetu) & "", _
+                    tbl_FakturyPlatnosci.Add(New Object() {row(nazwa_pola_nr_dokumentu) & "", _
                                                            Format(row(nazwa_pola_data_platnosci), "yyyy-MM-dd"), _
                                                            forma_platnosci, _
                                                            kategoria, _

@@ -456,15 +456,15 @@ Partial Public Class Form1
                     ' Extra postings are built only for the sales register, and only when the
                     ' setting reads TAK.
                     If czyImportKwotDodatkowychJPK_FA = True AndAlso VAT.Typ = 2 Then
-                        Dim plik_jpk As String = Row_Faktura(26)
+                        Dim Dekretacje_tekst As String = Row_Faktura(26)
                         ' Column 26 holds postings separated by "^". A row without any
                         ' "Dekretacja" text gets only the warning below, and the invoice is still
                         ' saved.
-                        If plik_jpk.Trim <> "" And InStr(plik_jpk, "Dekretacja") > 0 Then
+                        If Dekretacje_tekst.Trim <> "" And InStr(Dekretacje_tekst, "Dekretacja") > 0 Then
 
                             Dim Rekord_dodatkowe As CDNBase.ClientCollectionClass = VAT.KwotyDodatkowe
                             Dim Dekretacje() As String
-                            Dekretacje = plik_jpk.Split("^")
+                            Dekretacje = Dekretacje_tekst.Split("^")
 
                             Dim Konto_Kwota As Double
 
@@ -597,14 +597,11 @@ Partial Public Class Form1
                     Next
 
                     If (Pozycja_V7 = True) Then
-                        Dim LS_v7 As Integer = 0
-                        Dim items_v7 As New ArrayList
-                        items_v7 = V7(8)
+                        Dim items_v7 As ArrayList = V7(8)
                         If (items_v7.Count > 0) Then
                             ' Every type-3 entry is added here, wherever it stands in the list.
                             For Each Kod_v7 As Object In items_v7
                                 If (Kod_v7(0) = 3) Then
-                                    LS_v7 = LS_v7 + 1
                                     Dim Kodv7 As String = ""
                                     Kodv7 = Kod_v7(1) & ""
                                     VAT.DodajKodJPKV7Bezwarunkowo(Kodv7)

@@ -45,10 +45,10 @@ Partial Public Class Form1
 
         If _DokumentyVAT.Dokumenty_VAT.Count > 0 Then
             Form_Status_Dodaj_Opis("Liczba dokumentów do przeniesienia: " & liczba_faktur)
-            Form_StatusTree_Opis_AddNew(0, "Liczba dokumentów do przeniesienia: " & liczba_faktur, 0, -1, 17, False, 0, 0)
+            Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status.Info, "Liczba dokumentów do przeniesienia: " & liczba_faktur, JK_TreeView._TN_Poziom.Poziom_1, -1, JK_Funkcje_Graficzne._TN_Image.Lista, False, JK_Funkcje_Graficzne._Tlo.Brak, JK_TreeView._TN_Poziom.Poziom_1)
             If demo Then
                 Form_Status_Dodaj_Opis("#CWersja DEMO przenosi max 10 dokumentów.")
-                Form_StatusTree_Opis_AddNew(1, "Liczba dokumentów do przeniesienia: " & liczba_faktur, 0, -1, 20, False, 1, 0)
+                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status.Error, "Liczba dokumentów do przeniesienia: " & liczba_faktur, JK_TreeView._TN_Poziom.Poziom_1, -1, JK_Funkcje_Graficzne._TN_Image.Uwaga, False, JK_Funkcje_Graficzne._Tlo.Wyroznione, JK_TreeView._TN_Poziom.Poziom_1)
             End If
             ' Each document has its own Try, so a failure is reported and the loop moves on to the
             ' next document.
@@ -56,8 +56,8 @@ Partial Public Class Form1
                 licznik_dok += 1
                 Form_Status_Dodaj_Opis("Generuję zapisy vat dla kontrahenta: " & FA_VAT.Podmiot.Nip_Pelny.Trim & vbNewLine &
                                        FA_VAT.Podmiot.Nazwa.Trim & vbNewLine & "Dokument: " & FA_VAT.NrDokumentu.Trim)
-                Form_StatusTree_Opis_AddNew(0, "(" & licznik_dok & " z " & liczba_faktur & ") Generuję zapisy vat dla kontrahenta: " & FA_VAT.Podmiot.Nip_Pelny.Trim & vbNewLine &
-                                       FA_VAT.Podmiot.Nazwa.Trim & vbNewLine & "Dokument: " & FA_VAT.NrDokumentu.Trim, 0, -1, 14, False, 0, 0)
+                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status.Info, "(" & licznik_dok & " z " & liczba_faktur & ") Generuję zapisy vat dla kontrahenta: " & FA_VAT.Podmiot.Nip_Pelny.Trim & vbNewLine &
+                                       FA_VAT.Podmiot.Nazwa.Trim & vbNewLine & "Dokument: " & FA_VAT.NrDokumentu.Trim, JK_TreeView._TN_Poziom.Poziom_1, -1, JK_Funkcje_Graficzne._TN_Image.Info, False, JK_Funkcje_Graficzne._Tlo.Brak, JK_TreeView._TN_Poziom.Poziom_1)
                 TSL_Status.Text = "(" & licznik_dok & " z " & liczba_faktur & ") Generuję zapisy dla: " & FA_VAT.Podmiot.Nip_Pelny.Trim & vbNewLine &
                                       "Dokument: " & FA_VAT.NrDokumentu.Trim
                 ' Lets the status texts repaint and lets the ESC check at the end of the loop see
@@ -142,9 +142,7 @@ Partial Public Class Form1
                     ' 'przelew' is the default payment form. A matching row in
                     ' tbl_FakturyPlatnosci replaces it further down.
                     VAT.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")
-                    Dim walutaKWZL As Object = JK_OPT_Sesja.CreateObject("CDN.TypyKursowWalut").item("Wku_WkuID = 1")
-                    Dim skursL As String = VAT.KursL
-                    Dim skursM As String = VAT.KursM
+                    Dim Kurs_typy As Object = JK_OPT_Sesja.CreateObject("CDN.TypyKursowWalut").item("Wku_WkuID = 1")
                     Try
                         VAT.Korekta = FA_VAT.Korekta
                         VAT.KorektaDo = If(FA_VAT.KorektaDo, "")
@@ -173,7 +171,7 @@ Partial Public Class Form1
                         Else
                             ' With no items, the document is still saved, with a value of zero.
                             Form_Status_Dodaj_Opis("#CBrak rozpoznanych pozycji dokumentu " & VAT.Dokument & ", dokument zostanie zapisany z wartością 0 (ZERO)!")
-                            Form_StatusTree_Opis_AddNew(1, "Brak rozpoznanych pozycji dokumentu " & VAT.Dokument & ", dokument zostanie zapisany z wartością 0 (ZERO)!", 2, -1, 20, False, 1, 2)
+                            Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status.Error, "Brak rozpoznanych pozycji dokumentu " & VAT.Dokument & ", dokument zostanie zapisany z wartością 0 (ZERO)!", JK_TreeView._TN_Poziom.Poziom_3, -1, JK_Funkcje_Graficzne._TN_Image.Uwaga, False, JK_Funkcje_Graficzne._Tlo.Wyroznione, JK_TreeView._TN_Poziom.Poziom_3)
                         End If
                     Catch ex As Exception
                         ' A position that fails fails the whole document, which is then not saved.
@@ -187,15 +185,15 @@ Partial Public Class Form1
                             If Not IsNothing(FA_VAT.KwotyDodatkowe) Then
                                 If FA_VAT.KwotyDodatkowe.Length > 0 Then
                                     For Each kwota_dodatkowa_class In FA_VAT.KwotyDodatkowe
-                                        Dim s As String = kwota_dodatkowa_class.Dekretacja_Tekst
+                                        Dim Dekretacje_tekst As String = kwota_dodatkowa_class.Dekretacja_Tekst
                                         ' The text must contain "Dekretacja". It is split on "^",
                                         ' and each part is parsed as one extra amount.
-                                        If s.Trim <> "" And InStr(s, "Dekretacja") > 0 Then
+                                        If Dekretacje_tekst.Trim <> "" And InStr(Dekretacje_tekst, "Dekretacja") > 0 Then
                                             Dim tablica_kwot_dodatkowych As CDNBase.ClientCollectionClass
                                             tablica_kwot_dodatkowych = VAT.KwotyDodatkowe
-                                            Dim t() As String = s.Split("^")
-                                            For Each s1 In t
-                                                If s1.Trim <> "" And InStr(s1, "Dekretacja") > 0 Then
+                                            Dim Dekretacje() As String = Dekretacje_tekst.Split("^")
+                                            For Each _Dekretacja In Dekretacje
+                                                If _Dekretacja.Trim <> "" And InStr(_Dekretacja, "Dekretacja") > 0 Then
                                                     Try
                                                         ' Finds the accounting period that covers the
                                                         ' document date. If no period covers it, datarows(0)
@@ -206,18 +204,18 @@ Partial Public Class Form1
                                                         ' opening tag and cutting it at the closing tag. A
                                                         ' missing closing tag gives a negative Mid length,
                                                         ' which throws and is caught below.
-                                                        Dim czy_korekta As String = Mid(s1, InStr(s1, "<ZSI_Czy_Korekta>") + Len("<ZSI_Czy_Korekta>"))
+                                                        Dim czy_korekta As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_Czy_Korekta>") + Len("<ZSI_Czy_Korekta>"))
                                                         czy_korekta = Mid(czy_korekta, 1, InStr(czy_korekta, "</ZSI_Czy_Korekta>") - 1).Trim
                                                         Dim wartosc_kwoty_dodatkowej As Double
                                                         ' Only the exact lower-case "true" counts as a
                                                         ' correction.
                                                         If czy_korekta <> "true" Then
                                                             'faktura zwykła
-                                                            Dim cena As String = Mid(s1, InStr(s1, "<ZSI_Cena>") + Len("<ZSI_Cena>"))
+                                                            Dim cena As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_Cena>") + Len("<ZSI_Cena>"))
                                                             ' Dots are turned into commas so that CDbl parses
                                                             ' the value under a comma-decimal culture.
                                                             cena = Mid(cena, 1, InStr(cena, "</ZSI_Cena>") - 1).Trim.Replace(".", ",")
-                                                            Dim ilosc As String = Mid(s1, InStr(s1, "<ZSI_Ilosc>") + Len("<ZSI_Ilosc>"))
+                                                            Dim ilosc As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_Ilosc>") + Len("<ZSI_Ilosc>"))
                                                             ilosc = Mid(ilosc, 1, InStr(ilosc, "</ZSI_Ilosc>") - 1).Trim.Replace(".", ",")
 
                                                             ' Example: 0,125 × 1 = 0,125 rounds away from zero
@@ -225,14 +223,14 @@ Partial Public Class Form1
                                                             wartosc_kwoty_dodatkowej = Math.Round(CDbl(cena) * CDbl(ilosc), 2, MidpointRounding.AwayFromZero)
                                                         Else
                                                             'zaimportuj korektę 
-                                                            Dim cena As String = Mid(s1, InStr(s1, "<ZSI_Po_Kor_Cena>") + Len("<ZSI_Po_Kor_Cena>"))
+                                                            Dim cena As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_Po_Kor_Cena>") + Len("<ZSI_Po_Kor_Cena>"))
                                                             cena = Mid(cena, 1, InStr(cena, "</ZSI_Po_Kor_Cena>") - 1).Trim.Replace(".", ",")
-                                                            Dim ilosc As String = Mid(s1, InStr(s1, "<ZSI_Po_Kor_Ilosc>") + Len("<ZSI_Po_Kor_Ilosc>"))
+                                                            Dim ilosc As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_Po_Kor_Ilosc>") + Len("<ZSI_Po_Kor_Ilosc>"))
                                                             ilosc = Mid(ilosc, 1, InStr(ilosc, "</ZSI_Po_Kor_Ilosc>") - 1).Trim.Replace(".", ",")
 
-                                                            Dim cena_przed_kor As String = Mid(s1, InStr(s1, "<ZSI_Przed_Kor_Cena>") + Len("<ZSI_Przed_Kor_Cena>"))
+                                                            Dim cena_przed_kor As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_Przed_Kor_Cena>") + Len("<ZSI_Przed_Kor_Cena>"))
                                                             cena_przed_kor = Mid(cena_przed_kor, 1, InStr(cena_przed_kor, "</ZSI_Przed_Kor_Cena>") - 1).Trim.Replace(".", ",")
-                                                            Dim ilosc_przed_kor As String = Mid(s1, InStr(s1, "<ZSI_Przed_Kor_Ilosc>") + Len("<ZSI_Przed_Kor_Ilosc>"))
+                                                            Dim ilosc_przed_kor As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_Przed_Kor_Ilosc>") + Len("<ZSI_Przed_Kor_Ilosc>"))
                                                             ilosc_przed_kor = Mid(ilosc_przed_kor, 1, InStr(ilosc_przed_kor, "</ZSI_Przed_Kor_Ilosc>") - 1).Trim.Replace(".", ",")
                                                             ' Each side is rounded before subtracting. Example:
                                                             ' after 10 × 2 = 20,00 and before 10 × 3 = 30,00
@@ -240,7 +238,7 @@ Partial Public Class Form1
                                                             wartosc_kwoty_dodatkowej = Math.Round(CDbl(cena) * CDbl(ilosc), 2, MidpointRounding.AwayFromZero) - Math.Round(CDbl(cena_przed_kor) * CDbl(ilosc_przed_kor), 2, MidpointRounding.AwayFromZero)
                                                         End If
 
-                                                        Dim konto_ks As String = Mid(s1, InStr(s1, "<ZSI_Dekretacja>") + Len("<ZSI_Dekretacja>"))
+                                                        Dim konto_ks As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_Dekretacja>") + Len("<ZSI_Dekretacja>"))
                                                         konto_ks = Mid(konto_ks, 1, InStr(konto_ks, "</ZSI_Dekretacja>") - 1).Trim.Replace(".", ",")
 
                                                         ' The account is looked up within the period that
@@ -248,15 +246,15 @@ Partial Public Class Form1
                                                         Dim konto As Object = JK_OPT_Sesja.CreateObject("CDN.Konta").item("Acc_OObId = " & datarows(0).Item("OOb_OObID") & " and Acc_Numer = '" & konto_ks.Replace("'", "''") & "'")
 
                                                         ' The tag is matched literally as ZSI_KodOddzalu.
-                                                        Dim KodOddzialu As String = Mid(s1, InStr(s1, "<ZSI_KodOddzalu>") + Len("<ZSI_KodOddzalu>"))
+                                                        Dim KodOddzialu As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_KodOddzalu>") + Len("<ZSI_KodOddzalu>"))
                                                         ' The description takes the form "KodOddzalu:x;
                                                         ' NumerUslugi:y; NazwaUslugi:z".
                                                         Dim opis As String = "KodOddzalu:" & Mid(KodOddzialu, 1, InStr(KodOddzialu, "</ZSI_KodOddzalu>") - 1).Trim.Replace(".", ",")
 
-                                                        Dim NumerUslugi As String = Mid(s1, InStr(s1, "<ZSI_NumerUslugi>") + Len("<ZSI_NumerUslugi>"))
+                                                        Dim NumerUslugi As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_NumerUslugi>") + Len("<ZSI_NumerUslugi>"))
                                                         opis = opis & "; " & "NumerUslugi:" & Mid(NumerUslugi, 1, InStr(NumerUslugi, "</ZSI_NumerUslugi>") - 1).Trim.Replace(".", ",")
 
-                                                        Dim NazwaUslugi As String = Mid(s1, InStr(s1, "<ZSI_NazwaUslugi>") + Len("<ZSI_NazwaUslugi>"))
+                                                        Dim NazwaUslugi As String = Mid(_Dekretacja, InStr(_Dekretacja, "<ZSI_NazwaUslugi>") + Len("<ZSI_NazwaUslugi>"))
                                                         opis = opis & "; " & "NazwaUslugi:" & Mid(NazwaUslugi, 1, InStr(NazwaUslugi, "</ZSI_NazwaUslugi>") - 1).Trim.Replace(".", ",")
 
                                                         Dim kwota_dodatkowa As KwotaDodatkowaClass
@@ -264,9 +262,9 @@ Partial Public Class Form1
                                                         kwota_dodatkowa.KontoMa = konto
                                                         kwota_dodatkowa.Opis = opis
                                                         kwota_dodatkowa.Kwota = wartosc_kwoty_dodatkowej
-                                                    Catch exakw As Exception
-                                                        Form_Status_Dodaj_Opis("#CBłąd generowania kwoty dodatkowej! " & exakw.Message)
-                                                        Form_StatusTree_Opis_AddNew(1, "Błąd generowania kwoty dodatkowej! " & exakw.Message, 2, -1, 20, False, 1, 2)
+                                                    Catch ex As Exception
+                                                        Form_Status_Dodaj_Opis("#CBłąd generowania kwoty dodatkowej! " & ex.Message)
+                                                        Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status.Error, "Błąd generowania kwoty dodatkowej! " & ex.Message, JK_TreeView._TN_Poziom.Poziom_3, -1, JK_Funkcje_Graficzne._TN_Image.Uwaga, False, JK_Funkcje_Graficzne._Tlo.Wyroznione, JK_TreeView._TN_Poziom.Poziom_3)
                                                     End Try
                                                 Else
 
@@ -274,7 +272,7 @@ Partial Public Class Form1
                                             Next
                                         Else
                                             Form_Status_Dodaj_Opis("#PBrak informacji o koncie księgowym, błąd generowania kwoty dodatkowej! ")
-                                            Form_StatusTree_Opis_AddNew(2, "Brak informacji o koncie księgowym, błąd generowania kwoty dodatkowej! ", 2, -1, 20, False, 1, 2)
+                                            Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status.Ostrzezenie, "Brak informacji o koncie księgowym, błąd generowania kwoty dodatkowej! ", JK_TreeView._TN_Poziom.Poziom_3, -1, JK_Funkcje_Graficzne._TN_Image.Uwaga, False, JK_Funkcje_Graficzne._Tlo.Wyroznione, JK_TreeView._TN_Poziom.Poziom_3)
                                         End If
                                     Next
                                 End If
@@ -312,14 +310,11 @@ Partial Public Class Form1
                         End If
                     Next
                     If kod_w_srodku8 Then
-                        Dim kod38 As Integer = 0
-                        Dim kody_JPK_V7 As New ArrayList
-                        kody_JPK_V7 = zapis_z_tabeli_kody8.Item(8)
+                        Dim kody_JPK_V7 As ArrayList = zapis_z_tabeli_kody8.Item(8)
                         If kody_JPK_V7.Count > 0 Then
                             ' Every type-3 code is added, wherever it stands in the code list.
                             For Each kod3 In kody_JPK_V7
                                 If kod3(0) = 3 Then
-                                    kod38 += 1
                                     Dim s As String = ""
                                     s = (kod3(1) & "").ToString
                                     VAT.DodajKodJPKV7Bezwarunkowo(s)
@@ -331,20 +326,20 @@ Partial Public Class Form1
                     ' The first matching payment row sets the payment form (column 2) and the due
                     ' date (column 1). It overrides the default and the file's due date.
                     If tbl_FakturyPlatnosci.Count > 0 Then
-                        For Each fv4 As Object() In tbl_FakturyPlatnosci
-                            If VAT.Dokument.Trim.ToUpper = fv4(0).Trim.ToUpper Then
-                                VAT.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='" & fv4(2).Trim.Replace("'", "''") & "'")
-                                VAT.Termin = fv4(1)
+                        For Each Faktura_Platnosci As Object() In tbl_FakturyPlatnosci
+                            If VAT.Dokument.Trim.ToUpper = Faktura_Platnosci(0).Trim.ToUpper Then
+                                VAT.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='" & Faktura_Platnosci(2).Trim.Replace("'", "''") & "'")
+                                VAT.Termin = Faktura_Platnosci(1)
                                 Exit For
                             End If
                         Next
                     End If
                     If tbl_FakturyPlatnosci.Count > 0 Then
-                        For Each fv4 As Object() In tbl_FakturyPlatnosci
-                            If VAT.Dokument.Trim.ToUpper = fv4(0).Trim.ToUpper Then
+                        For Each Faktura_Platnosci As Object() In tbl_FakturyPlatnosci
+                            If VAT.Dokument.Trim.ToUpper = Faktura_Platnosci(0).Trim.ToUpper Then
                                 ' The KSeF number from column 5 is overwritten below when the file
                                 ' carries its own non-empty number.
-                                VAT.NrKSeF = ("" & fv4(5)).Trim
+                                VAT.NrKSeF = ("" & Faktura_Platnosci(5)).Trim
                                 Exit For
                             End If
                         Next
@@ -358,23 +353,23 @@ Partial Public Class Form1
                     If Not IsNothing(FA_VAT.Data_Repozytorium) AndAlso Not Format(FA_VAT.Data_Repozytorium, "yyyy-MM-dd") = "0001-01-01" Then VAT.KSeFDataPrzyjecia = FA_VAT.Data_Repozytorium
                     ' An empty result means no duplicate was found. Otherwise it lists the
                     ' clashing documents and the session is not saved.
-                    Dim ss As String = VAT.SprawdzDuplikatVATEx(0)
-                    If ss = "" Then
+                    Dim czy_duplikat As String = VAT.SprawdzDuplikatVATEx(0)
+                    If czy_duplikat = "" Then
                         JK_OPT_Sesja.Save()
-                        Form_StatusTree_Opis_Zmien(0, Nothing, 2, -1, 1, False, 0)
+                        Form_StatusTree_Opis_Zmien(JK_TreeView._TN_Status.Info, Nothing, JK_TreeView._TN_Poziom.Poziom_3, -1, JK_Funkcje_Graficzne._TN_Image.Sukces, False, JK_Funkcje_Graficzne._Tlo.Brak)
                     Else
-                        Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & ss)
-                        Form_StatusTree_Opis_AddNew(1, "Błąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & ss, 2, -1, 20, False, 1, 2)
+                        Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & czy_duplikat)
+                        Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status.Error, "Błąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & czy_duplikat, JK_TreeView._TN_Poziom.Poziom_3, -1, JK_Funkcje_Graficzne._TN_Image.Uwaga, False, JK_Funkcje_Graficzne._Tlo.Wyroznione, JK_TreeView._TN_Poziom.Poziom_3)
                     End If
                 Catch ex As Exception
                     ' With an inner exception, the existing tree node is changed instead of a new
                     ' one being added.
                     If Not IsNothing(ex.InnerException) Then
                         Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & vbNewLine & ex.Message & vbNewLine & ex.InnerException.Message)
-                        Form_StatusTree_Opis_Zmien(1, Nothing, 2, -1, 20, False, 1)
+                        Form_StatusTree_Opis_Zmien(JK_TreeView._TN_Status.Error, Nothing, JK_TreeView._TN_Poziom.Poziom_3, -1, JK_Funkcje_Graficzne._TN_Image.Uwaga, False, JK_Funkcje_Graficzne._Tlo.Wyroznione)
                     Else
                         Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & vbNewLine & ex.Message)
-                        Form_StatusTree_Opis_AddNew(1, "Błąd generowania zapisu VAT! " & vbNewLine & ex.Message, 2, -1, 20, False, 1, 2)
+                        Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status.Error, "Błąd generowania zapisu VAT! " & vbNewLine & ex.Message, JK_TreeView._TN_Poziom.Poziom_3, -1, JK_Funkcje_Graficzne._TN_Image.Uwaga, False, JK_Funkcje_Graficzne._Tlo.Wyroznione, JK_TreeView._TN_Poziom.Poziom_3)
                     End If
                 End Try
                 ' The demo flag is read again on every pass. The tenth document has already been
@@ -382,7 +377,7 @@ Partial Public Class Form1
                 demo = Module_JK_Licencja._Czy_Wersja_Demo
                 If licznik_dok >= 10 And demo Then
                     Form_Status_Dodaj_Opis("#CWersja DEMO przenosi max 10 dokumentów!")
-                    Form_StatusTree_Opis_AddNew(1, "Liczba dokumentów do przeniesienia: " & liczba_faktur, 0, -1, 20, False, 1, 0)
+                    Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status.Error, "Liczba dokumentów do przeniesienia: " & liczba_faktur, JK_TreeView._TN_Poziom.Poziom_1, -1, JK_Funkcje_Graficzne._TN_Image.Uwaga, False, JK_Funkcje_Graficzne._Tlo.Wyroznione, JK_TreeView._TN_Poziom.Poziom_1)
                     Exit For
                 End If
                 ' The ESC prompt is checked after each document, so an abort never interrupts a

@@ -12,8 +12,7 @@ Partial Public Class Form1
         Dim tablica_UE As String()
 
 
-        Dim rKontrahent_KNT As CDNHeal.Kontrahent = New CDNHeal.Kontrahent
-        rKontrahent_KNT = Nothing
+        Dim rKontrahent_KNT As CDNHeal.Kontrahent = Nothing
 
         If RadioButton_Nieokreslony.Checked = True Then 'Uzyj KNT nieokreslonego
 

@@ -16,8 +16,7 @@ Partial Public Class Form1
     ''' </summary>
     Public Function Dodaj_KNT_New(pPodmiot As JK_Bibliotekax_4.JK_Struktury.Podmiot, _AutoNumer_KNT As Boolean, Waluta As String) As CDNHeal.Kontrahent
 
-        Dim nKontrahent As CDNHeal.Kontrahent = New CDNHeal.Kontrahent
-        nKontrahent = Nothing
+        Dim nKontrahent As CDNHeal.Kontrahent = Nothing
 
         If Me.RadioButton_Nieokreslony.Checked = True Then
             'Użyję kontrahenta: !NIEOKREŚLONY!
@@ -33,13 +32,13 @@ Partial Public Class Form1
             ' Użyję kontrahenta IMPORTOWEGO
 
             ' Dodam pierwszy Kontrahent
-            Dim pNazwa = pPodmiot.Nip_Pelny.ToUpper.Replace("BRAK", "").Replace(" ", "").Replace("-", "").Trim
+            Dim pNIP = pPodmiot.Nip_Pelny.ToUpper.Replace("BRAK", "").Replace(" ", "").Replace("-", "").Trim
             Dim pAkronim As String = Nothing
 
-            ' Names of three characters or fewer are emptied, so "BRAK" or "PL" alone ends up as
+            ' NIPs of three characters or fewer are emptied, so "BRAK" or "PL" alone ends up as
             ' "". For example, "PL 123-456-78-90" becomes "PL1234567890" and is kept.
-            If pNazwa.Length <= 3 Then
-                pNazwa = ""
+            If pNIP.Length <= 3 Then
+                pNIP = ""
             End If
 
 
@@ -58,53 +57,53 @@ Partial Public Class Form1
                 ' A leading underscore takes the rest as the acronym and skips NIP handling, so
                 ' "_ABCD" gives "ABCD". An empty value does not match and goes through the branch
                 ' below.
-                If Not Mid(pNazwa, 1, 1) = "_" Then
+                If Not Mid(pNIP, 1, 1) = "_" Then
 
                     ' Shorter values were already emptied, so only four-character values reach
                     ' this branch.
-                    If pNazwa.Length > 0 And pNazwa.Length < 5 Then
+                    If pNIP.Length > 0 And pNIP.Length < 5 Then
 
                         nKontrahent.Export = 1
 
-                        nKontrahent.Akronim = pNazwa
-                        nKontrahent.GLN = pNazwa
+                        nKontrahent.Akronim = pNIP
+                        nKontrahent.GLN = pNIP
                         nKontrahent.Finalny = 0
 
 
                     Else
 
-                        If Not pNazwa = "" Then
+                        If Not pNIP = "" Then
 
                             nKontrahent.Finalny = 0
 
-                            If Not Array.IndexOf(Kraje, Mid(pNazwa, 1, 2)) < 0 Then 'Sprawdzam czy na początku nie ma oznaczenia kraju
+                            If Not Array.IndexOf(Kraje, Mid(pNIP, 1, 2)) < 0 Then 'Sprawdzam czy na początku nie ma oznaczenia kraju
 
                                 nKontrahent.Export = 3
 
-                                nKontrahent.NumerNIP.NIPKraj = Mid(pNazwa, 1, 2)
+                                nKontrahent.NumerNIP.NIPKraj = Mid(pNIP, 1, 2)
 
                                 ' The two-letter prefix moves into NIPKraj and the rest stays as
                                 ' the number. For example, "DE123456789" gives NIPKraj "DE" and
                                 ' "123456789".
-                                pNazwa = Mid(pNazwa, 3).Trim
+                                pNIP = Mid(pNIP, 3).Trim
 
                             Else
 
                                 Try
 
-                                    Dim pNIP As Long
+                                    Dim pNIP_Numerycznie As Long
                                     ' Letters, or a number too large for a Long, throw here. The
                                     ' catch then sets Export to 1 and skips the NIP check.
-                                    pNIP = CLng(pNazwa)
+                                    pNIP_Numerycznie = CLng(pNIP)
 
-                                    ' Clearing pNazwa leaves NipE blank. The acronym then comes
+                                    ' Clearing pNIP leaves NipE blank. The acronym then comes
                                     ' from the code prefix, or else is the announced tick count.
-                                    If nKontrahent.NumerNIP.SprawdzNIP("", pNazwa) = 0 Then 'NIP jest inny niż PL
+                                    If nKontrahent.NumerNIP.SprawdzNIP("", pNIP) = 0 Then 'NIP jest inny niż PL
                                         pAkronim = Now.Ticks
-                                        JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłędny NIP: " + pNazwa + " !|Akronimem kontrahenta będzie: " & pAkronim, False, "", False, False)
+                                        JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłędny NIP: " + pNIP + " !|Akronimem kontrahenta będzie: " & pAkronim, False, "", False, False)
 
-                                        Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błędny NIP: " + pNazwa + " !|Akronimem kontrahenta będzie: " & pAkronim, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
-                                        pNazwa = ""
+                                        Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błędny NIP: " + pNIP + " !|Akronimem kontrahenta będzie: " & pAkronim, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
+                                        pNIP = ""
                                     End If
 
                                 Catch ex As Exception
@@ -121,13 +120,13 @@ Partial Public Class Form1
                                 If Not pPodmiot.Kod.ToString.ToUpper.Trim = "" Then
                                     nKontrahent.Akronim = Me.Przedrostek_dla_kontrahentow_ZSI + pPodmiot.Kod
                                 Else
-                                    nKontrahent.Akronim = If(pAkronim, pNazwa)
+                                    nKontrahent.Akronim = If(pAkronim, pNIP)
                                 End If
                             Else
-                                nKontrahent.Akronim = If(pAkronim, pNazwa)
+                                nKontrahent.Akronim = If(pAkronim, pNIP)
                             End If
 
-                            nKontrahent.NipE = pNazwa
+                            nKontrahent.NipE = pNIP
 
                         Else
 
@@ -157,7 +156,7 @@ Partial Public Class Form1
 
                 Else
 
-                    nKontrahent.Akronim = Mid(pNazwa, 2)
+                    nKontrahent.Akronim = Mid(pNIP, 2)
                     nKontrahent.Finalny = 1
                 End If
 
@@ -201,8 +200,8 @@ Partial Public Class Form1
                     End If
 
                 Catch ex As Exception
-                    JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłąd dodawania konta księgowego dla kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa, False, "", False, False)
-                    Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "PBłąd dodawania konta księgowego dla kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
+                    JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłąd dodawania konta księgowego dla kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNIP, False, "", False, False)
+                    Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "PBłąd dodawania konta księgowego dla kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNIP, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
                 End Try
 
 
@@ -210,15 +209,15 @@ Partial Public Class Form1
                 Call JK_Bibliotekax_4.JK_Redukuj_Pamiec()
 
                 JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PDodano kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pPodmiot.Nip_Pelny, False, "", False, False)
-                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Dodano kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Ok, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
+                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Dodano kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNIP, JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Ok, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
                 ' The record is fetched again by ID after Save, so the caller gets the stored
                 ' counterparty from this session.
                 nKontrahent = sesja_KNT.CreateObject("CDN.Kontrahenci").Item("Knt_KntID =" & nKontrahent.ID & " ")
 
             Catch ex As Exception
 
-                JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNazwa + "|Użyję kontrahenta: !NIEOKREŚLONY!", False, "", False, False)
-                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błąd dodawania kontrahenta (new): " + pPodmiot.Nazwa + " , NIP: " + pNazwa + "|Użyję kontrahenta: !NIEOKREŚLONY!", JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
+                JK_Bibliotekax_4.Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " + pPodmiot.Nazwa + " , NIP: " + pNIP + "|Użyję kontrahenta: !NIEOKREŚLONY!", False, "", False, False)
+                Form_StatusTree_Opis_AddNew(JK_TreeView._TN_Status._Tns_Opis, "Błąd dodawania kontrahenta (new): " + pPodmiot.Nazwa + " , NIP: " + pNIP + "|Użyję kontrahenta: !NIEOKREŚLONY!", JK_TreeView._TN_Poziom._Tnp_Podrzedny, -1, JK_Funkcje_Graficzne._TN_Image._Tni_Brak, False, JK_Funkcje_Graficzne._Tlo._Tlo_Brak, JK_TreeView._TN_Poziom._Tnp_Brak)
                 ' Any failure in the block above, including the save, ends here. The unidentified
                 ' counterparty is returned instead of an exception.
                 nKontrahent = Uzyj_KNT_Nieokreslony_New(nKontrahent, pPodmiot)
@@ -242,13 +241,9 @@ Partial Public Class Form1
         ' The array is reset first, so an empty selection refreshes the item grid with no rows.
         ReDim _DokumentyVAT_Pozycje(-1)
 
-        Dim Warunek As Boolean = (Me.DGV_Nag.SelectedCells.Count > 0)
-
-        If Warunek Then
+        If Me.DGV_Nag.SelectedCells.Count > 0 Then
 
             Dim _NrDokumentu As String
-
-            _NrDokumentu = "xxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx"
 
             ' Appending "" turns a DBNull or Nothing cell into an empty string before Trim.
             _NrDokumentu = (Me.DGV_Nag.Rows(Me.DGV_Nag.SelectedCells(0).RowIndex).Cells("NrDokumentu").Value & "").ToString.Trim

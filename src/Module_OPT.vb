@@ -19,9 +19,7 @@ Module Module_OPT
         Dim sesjax As Object = JK_OPT_Login.CreateSession()
         JK_OPT_Nieokreslony = sesjax.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
 
-        Dim kontrahent As Object
-        kontrahent = System.Type.GetType("CDNHeal.Kontrahent")
-        kontrahent = JK_OPT_Nieokreslony
+        Dim kontrahent As Object = JK_OPT_Nieokreslony
 
         ' Spaces and dashes are stripped, e.g. "123-456 78 90" becomes "1234567890".
         kontrahent.NipE = _NIP.Replace(" ", "").Replace("-", "").Trim()
@@ -46,8 +44,6 @@ Module Module_OPT
     Public Function JK_OPT_Dodaj_KNT(_czy_Nieokreslony As Boolean, _czy_Dodatkowe As Boolean, _Dodatkowe As String, _NIP As String, _Nazwa As String, _KodPocztowy As String, _Miasto As String, _Ulica As String)
 
         Dim kontrahent As Object
-
-        kontrahent = System.Type.GetType("CDNHeal.Kontrahent")
 
         If _czy_Nieokreslony = True Then
 

@@ -315,9 +315,9 @@ Partial Public Class Form1
                             ' Every type-3 code is added, wherever it stands in the code list.
                             For Each kod3 In kody_JPK_V7
                                 If kod3(0) = 3 Then
-                                    Dim s As String = ""
-                                    s = (kod3(1) & "").ToString
-                                    VAT.DodajKodJPKV7Bezwarunkowo(s)
+                                    Dim Kodv7 As String = ""
+                                    Kodv7 = (kod3(1) & "").ToString
+                                    VAT.DodajKodJPKV7Bezwarunkowo(Kodv7)
                                 End If
                             Next
                         End If
